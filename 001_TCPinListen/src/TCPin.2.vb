@@ -1,0 +1,459 @@
+Imports System.IO
+Imports System.Text
+
+Partial Public Class TCPin
+    Inherits System.ServiceProcess.ServiceBase
+
+    Private WithEvents tmrMsSql As System.Timers.Timer
+
+    Protected Overrides Sub OnStart(ByVal args() As String)
+        Try
+            ' Thread.Sleep takes milliseconds. A non-numeric value throws into the outer Catch,
+            ' and then no source is started.
+            If System.Configuration.ConfigurationManager.AppSettings("DelayToStart") IsNot Nothing Then
+                System.Threading.Thread.Sleep(System.Configuration.ConfigurationManager.AppSettings("DelayToStart"))
+            End If
+            ' If this setting is absent, the folder stays Nothing and every path below starts at
+            ' the root of the current drive.
+            If System.Configuration.ConfigurationManager.AppSettings("PastaDeArquivosDeConfiguracao") IsNot Nothing Then
+                PastaDeArquivosDeConfiguracao = System.Configuration.ConfigurationManager.AppSettings("PastaDeArquivosDeConfiguracao")
+                If PastaDeArquivosDeConfiguracao.EndsWith("\") Then
+                    PastaDeArquivosDeConfiguracao = Left(PastaDeArquivosDeConfiguracao, PastaDeArquivosDeConfiguracao.Length)
+                End If
+            End If
+            Try
+                ' This read shares one Try with the building of TCPChaves.xml below, so any
+                ' failure while seeding the key file also takes the configuration-restore path in
+                ' the Catch.
+                DsTCPIn.ReadXml(PastaDeArquivosDeConfiguracao + "\TCPinConf.xml")
+
+                ' The key file is seeded from the Conf rows only when it does not exist. Each Conf
+                ' row must have ID, MySqlChaveUV and UltimaExecucao, or the whole block falls into
+                ' the recovery Catch.
+                If Not System.IO.File.Exists(PastaDeArquivosDeConfiguracao + "\TCPChaves.xml") Then
+                    DsChaveUV = New DataSet()
+                    DsChaveUV.Tables.Add("Chaves")
+                    DsChaveUV.Tables("Chaves").Columns.Add("ID")
+                    DsChaveUV.Tables("Chaves").Columns.Add("MySqlChaveUV")
+                    DsChaveUV.Tables("Chaves").Columns.Add("UltimaExecucao")
+                    Dim RArq As DataRow
+                    Dim RTCPCHaves As DataRow
+                    For Each RTCPCHaves In DsTCPIn.Tables("Conf").Rows
+                        RArq = DsChaveUV.Tables("Chaves").NewRow()
+                        RArq.Item("ID") = RTCPCHaves.Item("ID")
+                        RArq.Item("MySqlChaveUV") = RTCPCHaves.Item("MySqlChaveUV")
+                        ' Dates are stored in one fixed 19-character form whatever culture CDate
+                        ' used to parse the source value.
+                        RArq.Item("UltimaExecucao") = CDate(RTCPCHaves.Item("UltimaExecucao")).ToString("yyyy-MM-dd HH:mm:ss")
+                        DsChaveUV.Tables("Chaves").Rows.Add(RArq)
+                    Next
+
+                    Try
+                        Dim Arq As StreamReader = New StreamReader(PastaDeArquivosDeConfiguracao + "\TCPChaves.xml", System.Text.Encoding.Default)
+                        Dim NumLines As Integer = 0
+                        Dim Line As String = Arq.ReadLine()
+                        Do Until Line Is Nothing
+
+                            NumLines += 1
+                            Line = Arq.ReadLine()
+
+                            If NumLines > 5 Then
+                                Line = Nothing
+                            End If
+
+                        Loop
+                        Arq.Close()
+
+                        ' A copy is made only when the file has more than five lines, so a short
+                        ' or empty file never replaces _bkp_tmp. Counting stops at six lines.
+                        If NumLines > 5 Then
+                            System.IO.File.Copy(PastaDeArquivosDeConfiguracao + "\TCPChaves.xml", PastaDeArquivosDeConfiguracao + "\TCPChaves_bkp_tmp.xml", True)
+                        End If
+                    Catch ex As Exception
+
+                    End Try
+                    ' Writes to the key file are serialised on the DsChaveUV instance.
+                    SyncLock DsChaveUV
+                        DsChaveUV.WriteXml(PastaDeArquivosDeConfiguracao + "\TCPChaves.xml")
+                    End SyncLock
+
+                End If
+            Catch ex As Exception
+                CriarEventoDeLog(ex)
+
+                ' Recovery runs at most once per day. The search pattern is the date prefix, so a
+                ' second failure on the same day skips the copy and the restore and only retries
+                ' the read. At 14:07:09 the saved copy is named
+                ' TCPInconf_tentativa_<yyyy-MM-dd>_14h07m09s. xml.
+                If System.IO.Directory.GetFiles(PastaDeArquivosDeConfiguracao, "TCPInconf_tentativa_" + Date.Now.ToString("yyyy-MM-dd") + "*").Length = 0 Then
+                    System.IO.File.Copy(PastaDeArquivosDeConfiguracao + "\TCPInconf.xml", PastaDeArquivosDeConfiguracao + "\TCPInconf_tentativa_" + Date.Now.ToString("yyyy-MM-dd_HH'h'mm's'ss") + ". xml", True)
+                    CriarEventoDeLog(New Exception("Foi salva uma cópia do arquivo " + PastaDeArquivosDeConfiguracao + "\TCPInconf.xml na mesma pasta para recuperação do arquivo de configuração Backup"))
+                    ' The backup overwrites the live configuration only after the damaged file has
+                    ' been saved as a _tentativa_ copy, so the bad file can still be inspected.
+                    System.IO.File.Copy(PastaDeArquivosDeConfiguracao + "\TCPInconf_bkp_tmp.xml", PastaDeArquivosDeConfiguracao + "\TCPInconf.xml", True)
+                End If
+                Try
+                    DsTCPIn.ReadXml(PastaDeArquivosDeConfiguracao + "\TCPinConf.xml")
+                Catch ex2 As Exception
+                    ' The log carries the message and stack trace of the first read error. The
+                    ' service then stops and no source is started.
+                    CriarEventoDeLog(New Exception("A Recuperação do backup da configuração falhou" + vbNewLine + ex.Message + vbNewLine + ex.StackTrace))
+                    Me.Stop()
+                    Exit Sub
+
+                End Try
+            End Try
+
+            Try
+                DsChaveUV.ReadXml(PastaDeArquivosDeConfiguracao + "\TCPChaves.xml")
+            Catch ex As Exception
+                CriarEventoDeLog(ex)
+                ' Same once-per-day save-and-restore rule as for TCPinConf.xml, using
+                ' TCPChaves_bkp_tmp.xml as the source.
+                If System.IO.Directory.GetFiles(PastaDeArquivosDeConfiguracao, "TCPChaves_tentativa_" + Date.Now.ToString("yyyy-MM-dd") + "*").Length = 0 Then
+                    System.IO.File.Copy(PastaDeArquivosDeConfiguracao + "\TCPChaves.xml", PastaDeArquivosDeConfiguracao + "\TCPChaves_tentativa_" + Date.Now.ToString("yyyy-MM-dd_HH'h'mm's'ss") + ". xml", True)
+                    CriarEventoDeLog(New Exception("Foi salva uma cópia do arquivo " + PastaDeArquivosDeConfiguracao + "\TCPChaves.xml na mesma pasta para recuperação do arquivo de configuração Backup"))
+                    System.IO.File.Copy(PastaDeArquivosDeConfiguracao + "\TCPChaves_bkp_tmp.xml", PastaDeArquivosDeConfiguracao + "\TCPChaves.xml", True)
+                End If
+                Try
+                    DsChaveUV.ReadXml(PastaDeArquivosDeConfiguracao + "\TCPChaves.xml")
+                Catch ex2 As Exception
+                    CriarEventoDeLog(New Exception("A Recuperação do backup da configuração falhou" + vbNewLine + ex.Message + vbNewLine + ex.StackTrace))
+                    Me.Stop()
+                    Exit Sub
+                End Try
+            End Try
+
+            If DsTCPIn.Tables("Conf").Rows.Count > 0 Then
+                ' The row position decides which serial port object is used. Only rows 0 to 3 can
+                ' open a port. A SERIAL row at position 4 or later matches no Case, but tmrSerial
+                ' is still started.
+                For ic As Int16 = 0 To DsTCPIn.Tables("Conf").Rows.Count - 1
+
+                    ' TipoColeta is compared in upper case. The recognised values are SERIAL,
+                    ' TCP/IP, MYSQL, MYSQL PROCEDURE, MICROSOFT SQL 2005/2008, MICROSOFT SQL
+                    ' PROCEDURE, GET-HTTP and WSDL. Any other value is ignored.
+                    If DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "SERIAL" Then
+                        Select Case ic
+                            Case 0
+                                srlPort = New System.IO.Ports.SerialPort
+                                With DsTCPIn.Tables("Conf").Rows(ic)
+                                    srlPort.PortName = .Item("PortaSerial")
+                                    srlPort.BaudRate = .Item("BaudRate")
+                                    srlPort.PortName = .Item("PortaSerial")
+                                    srlPort.DataBits = .Item("BitsDeDados")
+                                    ' BitsDeParada must be the text "1", "1.5" or "2". Anything
+                                    ' else maps to StopBits.None.
+                                    Select Case .Item("BitsDeParada")
+                                        Case "1"
+                                            srlPort.StopBits = IO.Ports.StopBits.One
+                                        Case "1.5"
+                                            srlPort.StopBits = IO.Ports.StopBits.OnePointFive
+                                        Case "2"
+                                            srlPort.StopBits = IO.Ports.StopBits.Two
+                                        Case Else
+                                            srlPort.StopBits = IO.Ports.StopBits.None
+                                    End Select
+                                    ' Parity labels are matched exactly, including accents. An
+                                    ' unmatched label leaves the SerialPort default.
+                                    Select Case .Item("Paridade")
+                                        Case "Par"
+                                            srlPort.Parity = IO.Ports.Parity.Even
+                                        Case "Ímpar"
+                                            srlPort.Parity = IO.Ports.Parity.Odd
+                                        Case "Nenhum"
+                                            srlPort.Parity = IO.Ports.Parity.None
+                                        Case "Marca"
+                                            srlPort.Parity = IO.Ports.Parity.Mark
+                                        Case "Espaço"
+                                            srlPort.Parity = IO.Ports.Parity.Space
+                                    End Select
+                                    ' Code page 28591 (ISO-8859-1) maps each byte 0–255 to exactly
+                                    ' one character, so binary data read from the port survives as
+                                    ' a string without replacement characters.
+                                    srlPort.Encoding = Encoding.GetEncoding(28591)
+                                    srlPort.RtsEnable = True
+                                    srlPort.DtrEnable = True
+                                    ' Null bytes are kept in the received data.
+                                    srlPort.DiscardNull = False
+                                    ' RtsEnable has to be set before this line, because SerialPort
+                                    ' refuses to change RtsEnable while Handshake is RequestToSend
+                                    ' or RequestToSendXOnXOff.
+                                    srlPort.Handshake = System.IO.Ports.Handshake.RequestToSend
+                                    srlPort.ReadBufferSize = 4096
+                                    srlPort.Open()
+                                End With
+                            Case 1
+                                srlPort2 = New System.IO.Ports.SerialPort
+                                With DsTCPIn.Tables("Conf").Rows(ic)
+                                    srlPort2.PortName = .Item("PortaSerial")
+                                    srlPort2.BaudRate = .Item("BaudRate")
+                                    srlPort2.PortName = .Item("PortaSerial")
+                                    srlPort2.DataBits = .Item("BitsDeDados")
+                                    Select Case .Item("BitsDeParada")
+                                        Case "1"
+                                            srlPort2.StopBits = IO.Ports.StopBits.One
+                                        Case "1.5"
+                                            srlPort2.StopBits = IO.Ports.StopBits.OnePointFive
+                                        Case "2"
+                                            srlPort2.StopBits = IO.Ports.StopBits.Two
+                                        Case Else
+                                            srlPort2.StopBits = IO.Ports.StopBits.None
+                                    End Select
+                                    Select Case .Item("Paridade")
+                                        Case "Par"
+                                            srlPort2.Parity = IO.Ports.Parity.Even
+                                        Case "Ímpar"
+                                            srlPort2.Parity = IO.Ports.Parity.Odd
+                                        Case "Nenhum"
+                                            srlPort2.Parity = IO.Ports.Parity.None
+                                        Case "Marca"
+                                            srlPort2.Parity = IO.Ports.Parity.Mark
+                                        Case "Espaço"
+                                            srlPort2.Parity = IO.Ports.Parity.Space
+                                    End Select
+                                    srlPort2.Encoding = Encoding.GetEncoding(28591)
+                                    srlPort2.RtsEnable = True
+                                    srlPort2.DtrEnable = True
+                                    srlPort2.DiscardNull = False
+                                    srlPort2.Handshake = System.IO.Ports.Handshake.RequestToSend
+                                    srlPort2.ReadBufferSize = 4096
+                                    srlPort2.Open()
+                                End With
+                            Case 2
+                                srlPort3 = New System.IO.Ports.SerialPort
+                                With DsTCPIn.Tables("Conf").Rows(ic)
+                                    srlPort3.PortName = .Item("PortaSerial")
+                                    srlPort3.BaudRate = .Item("BaudRate")
+                                    srlPort3.PortName = .Item("PortaSerial")
+                                    srlPort3.DataBits = .Item("BitsDeDados")
+                                    Select Case .Item("BitsDeParada")
+                                        Case "1"
+                                            srlPort3.StopBits = IO.Ports.StopBits.One
+                                        Case "1.5"
+                                            srlPort3.StopBits = IO.Ports.StopBits.OnePointFive
+                                        Case "2"
+                                            srlPort3.StopBits = IO.Ports.StopBits.Two
+                                        Case Else
+                                            srlPort3.StopBits = IO.Ports.StopBits.None
+                                    End Select
+                                    Select Case .Item("Paridade")
+                                        Case "Par"
+                                            srlPort3.Parity = IO.Ports.Parity.Even
+                                        Case "Ímpar"
+                                            srlPort3.Parity = IO.Ports.Parity.Odd
+                                        Case "Nenhum"
+                                            srlPort3.Parity = IO.Ports.Parity.None
+                                        Case "Marca"
+                                            srlPort3.Parity = IO.Ports.Parity.Mark
+                                        Case "Espaço"
+                                            srlPort3.Parity = IO.Ports.Parity.Space
+                                    End Select
+                                    srlPort3.Encoding = Encoding.GetEncoding(28591)
+                                    srlPort3.RtsEnable = True
+                                    srlPort3.DtrEnable = True
+                                    srlPort3.DiscardNull = False
+                                    srlPort3.Handshake = System.IO.Ports.Handshake.RequestToSend
+                                    srlPort3.ReadBufferSize = 4096
+                                    srlPort3.Open()
+                                End With
+                            Case 3
+                                srlPort4 = New System.IO.Ports.SerialPort
+                                With DsTCPIn.Tables("Conf").Rows(ic)
+                                    srlPort4.PortName = .Item("PortaSerial")
+                                    srlPort4.BaudRate = .Item("BaudRate")
+                                    srlPort4.PortName = .Item("PortaSerial")
+                                    srlPort4.DataBits = .Item("BitsDeDados")
+                                    Select Case .Item("BitsDeParada")
+                                        Case "1"
+                                            srlPort4.StopBits = IO.Ports.StopBits.One
+                                        Case "1.5"
+                                            srlPort4.StopBits = IO.Ports.StopBits.OnePointFive
+                                        Case "2"
+                                            srlPort4.StopBits = IO.Ports.StopBits.Two
+                                        Case Else
+                                            srlPort4.StopBits = IO.Ports.StopBits.None
+                                    End Select
+                                    Select Case .Item("Paridade")
+                                        Case "Par"
+                                            srlPort4.Parity = IO.Ports.Parity.Even
+                                        Case "Ímpar"
+                                            srlPort4.Parity = IO.Ports.Parity.Odd
+                                        Case "Nenhum"
+                                            srlPort4.Parity = IO.Ports.Parity.None
+                                        Case "Marca"
+                                            srlPort4.Parity = IO.Ports.Parity.Mark
+                                        Case "Espaço"
+                                            srlPort4.Parity = IO.Ports.Parity.Space
+                                    End Select
+                                    srlPort4.Encoding = Encoding.GetEncoding(28591)
+                                    srlPort4.RtsEnable = True
+                                    srlPort4.DtrEnable = True
+                                    srlPort4.DiscardNull = False
+                                    srlPort4.Handshake = System.IO.Ports.Handshake.RequestToSend
+                                    srlPort4.ReadBufferSize = 4096
+                                    srlPort4.Open()
+                                End With
+                        End Select
+                        ' One timer serves every serial row. It is started once with a 60 s
+                        ' interval and keeps the default AutoReset, so it repeats.
+                        If Not tmrSerial.Enabled Then
+                            tmrSerial.Interval = 60000
+                            tmrSerial.Start()
+                        End If
+                    ElseIf DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "TCP/IP" Then
+                        ' The listener is chosen by the row's ID column, not by its position.
+                        ' Porta is the TCP port number.
+                        Listen(DsTCPIn.Tables("Conf").Rows(ic).Item("ID"), DsTCPIn.Tables("Conf").Rows(ic).Item("Porta"))
+                        If Not tmr1.Enabled Then
+                            ' This is a one-shot 60 s timer, shared by all TCP/IP rows and armed
+                            ' only once.
+                            tmr1.AutoReset = False
+                            tmr1.Interval = 60000
+                            tmr1.Enabled = True
+                        End If
+                    ElseIf (DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MYSQL" Or DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MYSQL PROCEDURE") Then
+                        Dim _INT As Long = 6000
+                        ' Only the first MySQL row creates the timer and is recorded in
+                        ' intInstanciaMySql. Later MySQL rows change nothing here. The first run
+                        ' is after 6 s, one-shot.
+                        If tmrMySQl Is Nothing Then
+                            tmrMySQl = New System.Timers.Timer(_INT)
+                            intInstanciaMySql = ic
+                            tmrMySQl.AutoReset = False
+                            tmrMySQl.Interval = _INT
+                            If Not tmrMySQl.Enabled Then tmrMySQl.Enabled = True
+                        End If
+                    ElseIf (DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MICROSOFT SQL 2005/2008" Or DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MICROSOFT SQL PROCEDURE") Then
+                        ' This is set for every Microsoft SQL row, so it ends up holding the
+                        ' position of the last such row, while the timer is created only once.
+                        intInstanciaMSSql = ic
+                        If tmrMsSql Is Nothing Then
+                            Dim _INT As Long = 6000
+                            tmrMsSql = New System.Timers.Timer(_INT)
+                            tmrMsSql.AutoReset = False
+                            If Not tmrMsSql.Enabled Then tmrMsSql.Enabled = True
+                            ' The handler is attached here because this timer object is created at
+                            ' runtime.
+                            AddHandler tmrMsSql.Elapsed, AddressOf tmrMsSQl_Elapsed
+                        End If
+                    ElseIf (DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "GET-HTTP") Then
+                        tmrHTTP.AutoReset = False
+                        tmrHTTP.Interval = 6000
+                        tmrHTTP.Enabled = True
+                    ElseIf (DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "WSDL") Then
+                        ' Horario is appended to today's date. If that moment has passed, tomorrow
+                        ' is used. Example: Horario "02:30" at 10:00 gives 16.5 h, so 59400 s ×
+                        ' 1000 = 59,400,000 ms.
+                        Dim stDataeHora As String = Date.Now.ToString("yyyy-MM-dd ") & DsTCPIn.Tables("Conf").Rows(ic).Item("Horario")
+                        If CDate(stDataeHora) < DateTime.Now Then
+                            stDataeHora = Date.Now.AddDays(1).ToString("yyyy-MM-dd ") & DsTCPIn.Tables("Conf").Rows(ic).Item("Horario")
+                        End If
+                        ' Only the first WSDL row arms the timer. The delay is truncated to whole
+                        ' seconds.
+                        If Not tmrWSDL.Enabled Then
+                            tmrWSDL.Interval = DateDiff(DateInterval.Second, Date.Now, CDate(stDataeHora)) * 1000
+                            tmrWSDL.AutoReset = False
+                            tmrWSDL.Enabled = True
+                        End If
+
+                    End If
+                Next
+            End If
+
+
+            ' These settings are read only after all sources have been set up. A non-numeric value
+            ' throws into the outer Catch after the sources are already running.
+            If Not System.Configuration.ConfigurationManager.AppSettings("TimeoutSQLCommand") Is Nothing Then
+                intSQLCmdTimeout = CType(System.Configuration.ConfigurationManager.AppSettings("TimeoutSQLCommand"), Integer)
+            Else
+                ' 360 is used when TimeoutSQLCommand is absent.
+                intSQLCmdTimeout = 360
+            End If
+            If Not System.Configuration.ConfigurationManager.AppSettings("FullLog") Is Nothing Then
+                blnFullLog = CType(System.Configuration.ConfigurationManager.AppSettings("FullLog"), Boolean)
+            End If
+
+            If Not System.Configuration.ConfigurationManager.AppSettings("QtdeRegistrosPorVez") Is Nothing Then
+                intQtdeRegistrosPorVez = CType(System.Configuration.ConfigurationManager.AppSettings("QtdeRegistrosPorVez"), Integer)
+            Else
+                ' 100000 is used when QtdeRegistrosPorVez is absent.
+                intQtdeRegistrosPorVez = 100000
+            End If
+
+        Catch ex As Exception
+            CriarEventoDeLog(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Starts the listener that matches a configuration ID. IDs outside 0 to 10 start nothing,
+    ''' without any error. Errors are logged and not rethrown, so a port that is in use does not
+    ''' stop the remaining rows.
+    ''' </summary>
+    Private Sub Listen(ByVal ID As Integer, ByVal Porta As Integer)
+
+        Try
+            Select Case ID
+                Case 0
+                    CS1.Listen(Porta)
+                Case 1
+                    CS1.Listen(Porta)
+                Case 2
+                    CS2.Listen(Porta)
+                Case 3
+                    CS3.Listen(Porta)
+                Case 4
+                    CS4.Listen(Porta)
+                Case 5
+                    CS5.Listen(Porta)
+                Case 6
+                    CS6.Listen(Porta)
+                Case 7
+                    CS7.Listen(Porta)
+                Case 8
+                    CS8.Listen(Porta)
+                Case 9
+                    CS9.Listen(Porta)
+                Case 10
+                    CS10.Listen(Porta)
+            End Select
+        Catch ex As Exception
+            CriarEventoDeLog(ex)
+        End Try
+
+    End Sub
+
+    Protected Overrides Sub OnStop()
+    End Sub
+
+    ''' <summary>
+    ''' Writes one buffer to
+    ''' Destino\&lt;IdentificacaoDeArquivo&gt;&lt;yyyyMMdd&gt;_&lt;HHmmss&gt;.txt, e.g. prefix "COL"
+    ''' at 09:05:03 gives COL&lt;yyyyMMdd&gt;_090503.txt. CreateText truncates an existing file, so
+    ''' two writes with the same prefix in the same second keep only the last one. Errors are
+    ''' logged, and the caller gets no signal.
+    ''' </summary>
+    Private Sub GravaArquivos(ByRef RID As DataRow, ByRef Buffer As String)
+        Try
+            Dim Destino As String = RID("Destino")
+            ' Destino is trimmed before the check, so trailing spaces never end up in the path.
+            If Not Destino.Trim.EndsWith("\") Then
+                Destino = Destino.Trim + "\"
+            End If
+            Destino += RID("IdentificacaoDeArquivo").ToString.Trim
+
+            ' The parts of DateTime.Now are read one by one. A write that crosses a second or day
+            ' boundary while the name is being built can get mixed parts.
+            Destino += DateTime.Now.Year.ToString.PadLeft(2, "0") + DateTime.Now.Month.ToString.PadLeft(2, "0") + DateTime.Now.Day.ToString.PadLeft(2, "0") + "_" + DateTime.Now.Hour.ToString.PadLeft(2, "0") + DateTime.Now.Minute.ToString.PadLeft(2, "0") + DateTime.Now.Second.ToString.PadLeft(2, "0") + ".txt"
+
+            Dim ArqSaida As StreamWriter = System.IO.File.CreateText(Destino)
+            ArqSaida.Write(Buffer)
+            ArqSaida.Close()
+        Catch ex As Exception
+            CriarEventoDeLog(ex)
+        End Try
+
+    End Sub
+
+End Class
