@@ -4,8 +4,6 @@ Imports System.Text
 Partial Public Class TCPin
     Inherits System.ServiceProcess.ServiceBase
 
-    Private WithEvents tmrMsSql As System.Timers.Timer
-
     Protected Overrides Sub OnStart(ByVal args() As String)
         Try
             ' Thread.Sleep takes milliseconds. A non-numeric value throws into the outer Catch,
@@ -174,8 +172,6 @@ Partial Public Class TCPin
                                     srlPort.Encoding = Encoding.GetEncoding(28591)
                                     srlPort.RtsEnable = True
                                     srlPort.DtrEnable = True
-                                    ' Null bytes are kept in the received data.
-                                    srlPort.DiscardNull = False
                                     ' RtsEnable has to be set before this line, because SerialPort
                                     ' refuses to change RtsEnable while Handshake is RequestToSend
                                     ' or RequestToSendXOnXOff.
@@ -215,7 +211,6 @@ Partial Public Class TCPin
                                     srlPort2.Encoding = Encoding.GetEncoding(28591)
                                     srlPort2.RtsEnable = True
                                     srlPort2.DtrEnable = True
-                                    srlPort2.DiscardNull = False
                                     srlPort2.Handshake = System.IO.Ports.Handshake.RequestToSend
                                     srlPort2.ReadBufferSize = 4096
                                     srlPort2.Open()
@@ -252,7 +247,6 @@ Partial Public Class TCPin
                                     srlPort3.Encoding = Encoding.GetEncoding(28591)
                                     srlPort3.RtsEnable = True
                                     srlPort3.DtrEnable = True
-                                    srlPort3.DiscardNull = False
                                     srlPort3.Handshake = System.IO.Ports.Handshake.RequestToSend
                                     srlPort3.ReadBufferSize = 4096
                                     srlPort3.Open()
@@ -289,7 +283,6 @@ Partial Public Class TCPin
                                     srlPort4.Encoding = Encoding.GetEncoding(28591)
                                     srlPort4.RtsEnable = True
                                     srlPort4.DtrEnable = True
-                                    srlPort4.DiscardNull = False
                                     srlPort4.Handshake = System.IO.Ports.Handshake.RequestToSend
                                     srlPort4.ReadBufferSize = 4096
                                     srlPort4.Open()
@@ -349,6 +342,7 @@ Partial Public Class TCPin
                         If CDate(stDataeHora) < DateTime.Now Then
                             stDataeHora = Date.Now.AddDays(1).ToString("yyyy-MM-dd ") & DsTCPIn.Tables("Conf").Rows(ic).Item("Horario")
                         End If
+                        If tmrWSDL Is Nothing Then tmrWSDL = New System.Timers.Timer
                         ' Only the first WSDL row arms the timer. The delay is truncated to whole
                         ' seconds.
                         If Not tmrWSDL.Enabled Then
@@ -455,5 +449,135 @@ Partial Public Class TCPin
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' Hands Destino\&lt;IdentificacaoDeArquivo&gt;.tmp on by moving it, bytes unchanged, to the name
+    ''' GravaArquivos gives a finished file. No .tmp, or an empty one: nothing happens. Errors are
+    ''' logged and never thrown.
+    ''' </summary>
+    Private Sub GravaArquivosBuffer(ByVal RID As DataRow)
+        Try
+            Dim Destino As String = RID("Destino").ToString.Trim
+            If Not Destino.EndsWith("\") Then Destino += "\"
+            Dim Buffer As String = Destino + RID("IdentificacaoDeArquivo") + ".tmp"
+            If File.Exists(Buffer) AndAlso New FileInfo(Buffer).Length > 0 Then
+                File.Move(Buffer, Destino + RID("IdentificacaoDeArquivo").ToString.Trim + DateTime.Now.ToString("yyyyMMdd_HHmmss") + ".txt")
+            End If
+        Catch ex As Exception
+            CriarEventoDeLog(ex)
+        End Try
+    End Sub
+
+    Private Shared Sub CriarEventoDeLog(ByVal ex As System.Exception)
+
+        Dim writer As StreamWriter
+
+        Try
+            If File.Exists("\LANSARA_TCPin_Log.txt") Then
+                writer = File.AppendText("\LANSARA_TCPin_Log.txt")
+            Else
+                writer = File.CreateText("\LANSARA_TCPin_Log.txt")
+            End If
+            writer.Write(DateTime.Now.ToString("yyyy-MM-dd H:mm:ss") & ": " & ex.Message & Chr(13) & Chr(10))
+            writer.Close()
+
+        Catch ErrLog As Exception
+            If Not System.Diagnostics.EventLog.SourceExists("LANSARA TCPin", ".") Then System.Diagnostics.EventLog.CreateEventSource("LANSARA TCPin", "Application")
+
+            'define os nomes dos logs de erro e de aplicação
+            Dim MeuLog As System.Diagnostics.EventLog = New System.Diagnostics.EventLog("Application", ".", "LANSARA TCPin")
+
+            'Força uma entrada de erro nos logs com a mensagem passada 
+            MeuLog.WriteEntry(ex.Message, EventLogEntryType.Error, 2310)
+        End Try
+
+    End Sub
+
+#Region "Eventos dos sockets e das portas seriais"
+
+    ' Data from each listener is kept in its buffer (IDs 0 and 1 share CS1) until tmr1 writes it.
+    Private Sub CS1_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS1.onDataArrival
+        SyncLock Me : strBuffer1 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS2_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS2.onDataArrival
+        SyncLock Me : strBuffer2 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS3_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS3.onDataArrival
+        SyncLock Me : strBuffer3 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS4_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS4.onDataArrival
+        SyncLock Me : strBuffer4 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS5_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS5.onDataArrival
+        SyncLock Me : strBuffer5 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS6_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS6.onDataArrival
+        SyncLock Me : strBuffer6 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS7_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS7.onDataArrival
+        SyncLock Me : strBuffer7 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS8_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS8.onDataArrival
+        SyncLock Me : strBuffer8 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS9_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS9.onDataArrival
+        SyncLock Me : strBuffer9 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS10_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS10.onDataArrival
+        SyncLock Me : strBuffer10 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
+    End Sub
+    Private Sub CS_onError(ByVal errorNumber As Integer, ByVal errorMessage As String) Handles CS1.onError, CS2.onError, CS3.onError, CS4.onError, CS5.onError, CS6.onError, CS7.onError, CS8.onError, CS9.onError, CS10.onError
+        CriarEventoDeLog(New Exception(errorNumber.ToString + " - " + errorMessage))
+    End Sub
+
+    ''' <summary>
+    ''' Writes each TCP/IP row's buffer, when it holds data, and empties it; then arms the one-shot
+    ''' timer again.
+    ''' </summary>
+    Private Sub tmr1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmr1.Elapsed
+        Try
+            For Each RID As DataRow In DsTCPIn.Tables("Conf").Select("TipoColeta = 'TCP/IP'")
+                Dim Buffer As String = Nothing
+                SyncLock Me
+                    Select Case CInt(RID("ID"))
+                        Case 0, 1 : Buffer = strBuffer1 : strBuffer1 = Nothing
+                        Case 2 : Buffer = strBuffer2 : strBuffer2 = Nothing
+                        Case 3 : Buffer = strBuffer3 : strBuffer3 = Nothing
+                        Case 4 : Buffer = strBuffer4 : strBuffer4 = Nothing
+                        Case 5 : Buffer = strBuffer5 : strBuffer5 = Nothing
+                        Case 6 : Buffer = strBuffer6 : strBuffer6 = Nothing
+                        Case 7 : Buffer = strBuffer7 : strBuffer7 = Nothing
+                        Case 8 : Buffer = strBuffer8 : strBuffer8 = Nothing
+                        Case 9 : Buffer = strBuffer9 : strBuffer9 = Nothing
+                        Case 10 : Buffer = strBuffer10 : strBuffer10 = Nothing
+                    End Select
+                End SyncLock
+                If Buffer <> "" Then GravaArquivos(RID, Buffer)
+            Next
+        Catch ex As Exception
+            CriarEventoDeLog(ex)
+        Finally
+            tmr1.Enabled = True
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' srlPort to srlPort4 serve Conf rows 0 to 3; what each open port holds is written for its row.
+    ''' </summary>
+    Private Sub tmrSerial_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrSerial.Elapsed
+        Dim Portas() As System.IO.Ports.SerialPort = {srlPort, srlPort2, srlPort3, srlPort4}
+        For i As Integer = 0 To Portas.Length - 1
+            Try
+                If Portas(i) IsNot Nothing AndAlso Portas(i).IsOpen Then
+                    Dim Buffer As String = Portas(i).ReadExisting()
+                    If Buffer <> "" Then GravaArquivos(DsTCPIn.Tables("Conf").Rows(i), Buffer)
+                End If
+            Catch ex As Exception
+                CriarEventoDeLog(ex)
+            End Try
+        Next
+    End Sub
+
+#End Region
 
 End Class

@@ -493,4 +493,45 @@ Partial Public Class TCPin
 
 #End Region
 
+#Region "Consultas MySQL"
+
+    ''' <summary>
+    ''' The table's highest key; 0 for an empty table.
+    ''' </summary>
+    Private Function RetornaMax(ByVal MySqlTabela As String, ByVal MySqlChave As String) As Long
+        Dim Resultado As DataTable = ConsultaMySql(New MySqlCommand("SELECT MAX(" & MySqlChave & ") FROM " & MySqlTabela, mSqlConn))
+        Return IIf(IsDBNull(Resultado.Rows(0)(0)), 0, Resultado.Rows(0)(0))
+    End Function
+
+    ''' <summary>
+    ''' The configured fields of the rows whose key is from de to ate, in key order, at most
+    ''' intQtdeRegistrosPorVez rows.
+    ''' </summary>
+    Private Function RetornaTabela(ByVal MySqlCampos As String, ByVal MySqlTabela As String, ByVal MySqlChave As String, ByVal de As Long, ByVal ate As Long) As DataTable
+        Dim Comando As New MySqlCommand("SELECT " & MySqlCampos & " FROM " & MySqlTabela & " WHERE " & MySqlChave & " BETWEEN @de AND @ate ORDER BY " & MySqlChave & " LIMIT @qtde", mSqlConn)
+        Comando.Parameters.AddWithValue("@de", de)
+        Comando.Parameters.AddWithValue("@ate", ate)
+        Comando.Parameters.AddWithValue("@qtde", intQtdeRegistrosPorVez)
+        Return ConsultaMySql(Comando)
+    End Function
+
+    ''' <summary>
+    ''' The result of the stored procedure named in MySqlTabela, called with no arguments.
+    ''' </summary>
+    Private Function RetornaProcedureMySql(ByVal MySqlTabela As String, ByVal MySqlCampos As String, ByVal MySqlChave As String, ByVal de As Long, ByVal ate As Long) As DataTable
+        Dim Comando As New MySqlCommand(MySqlTabela, mSqlConn)
+        Comando.CommandType = CommandType.StoredProcedure
+        Return ConsultaMySql(Comando)
+    End Function
+
+    Private Function ConsultaMySql(ByVal Comando As MySqlCommand) As DataTable
+        ConsultaMySql = New DataTable
+        Comando.CommandTimeout = intSQLCmdTimeout
+        Using Adaptador As New MySqlDataAdapter(Comando)
+            Adaptador.Fill(ConsultaMySql)
+        End Using
+    End Function
+
+#End Region
+
 End Class

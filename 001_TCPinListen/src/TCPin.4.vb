@@ -451,4 +451,48 @@ Partial Public Class TCPin
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' The key just before the table's first row, MIN(key) - 1; 0 for an empty table.
+    ''' </summary>
+    Private Function RetornaMinMSSql(ByVal MySqlTabela As String, ByVal MySqlChave As String) As Long
+        Dim Resultado As DataTable = ConsultaMSSql(New SqlClient.SqlCommand("SELECT MIN(" & MySqlChave & ") - 1 FROM " & MySqlTabela, SqlConn))
+        Return IIf(IsDBNull(Resultado.Rows(0)(0)), 0, Resultado.Rows(0)(0))
+    End Function
+
+    ''' <summary>
+    ''' MAX(key); 0 for an empty table.
+    ''' </summary>
+    Private Function RetornaMaxMSSql(ByVal MySqlTabela As String, ByVal MySqlChave As String) As Long
+        Dim Resultado As DataTable = ConsultaMSSql(New SqlClient.SqlCommand("SELECT MAX(" & MySqlChave & ") FROM " & MySqlTabela, SqlConn))
+        Return IIf(IsDBNull(Resultado.Rows(0)(0)), 0, Resultado.Rows(0)(0))
+    End Function
+
+    ''' <summary>
+    ''' TOP (qtde) of the configured fields of the rows whose key is from de to ate, in key order.
+    ''' </summary>
+    Private Function RetornaTabelaMSSql(ByVal MySqlTabela As String, ByVal MySqlCampos As String, ByVal MySqlChave As String, ByVal de As Long, ByVal ate As Long, ByVal qtde As Integer) As DataTable
+        Dim Comando As New SqlClient.SqlCommand("SELECT TOP (@qtde) " & MySqlCampos & " FROM " & MySqlTabela & " WHERE " & MySqlChave & " BETWEEN @de AND @ate ORDER BY " & MySqlChave, SqlConn)
+        Comando.Parameters.AddWithValue("@qtde", qtde)
+        Comando.Parameters.AddWithValue("@de", de)
+        Comando.Parameters.AddWithValue("@ate", ate)
+        Return ConsultaMSSql(Comando)
+    End Function
+
+    ''' <summary>
+    ''' The result of the stored procedure named in MySqlTabela, called with no arguments.
+    ''' </summary>
+    Private Function RetornaProcedureMSSql(ByVal MySqlTabela As String, ByVal MySqlCampos As String, ByVal MySqlChave As String, ByVal de As Long, ByVal ate As Long) As DataTable
+        Dim Comando As New SqlClient.SqlCommand(MySqlTabela, SqlConn)
+        Comando.CommandType = CommandType.StoredProcedure
+        Return ConsultaMSSql(Comando)
+    End Function
+
+    Private Function ConsultaMSSql(ByVal Comando As SqlClient.SqlCommand) As DataTable
+        ConsultaMSSql = New DataTable
+        Comando.CommandTimeout = intSQLCmdTimeout
+        Using Adaptador As New SqlClient.SqlDataAdapter(Comando)
+            Adaptador.Fill(ConsultaMSSql)
+        End Using
+    End Function
 End Class

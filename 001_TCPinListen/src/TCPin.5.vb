@@ -57,7 +57,7 @@ Partial Public Class TCPin
                 ' The last run's date is joined with the configured time of day and moved one day
                 ' ahead. A run at any hour therefore yields the configured time on the following
                 ' day.
-                Case "Horário", "Horario" : ProximoHorario = DateAdd(DateInterval.Day, 1, UltimaExecucao.ToString("yyyy-MM-dd") & " " & Horario)
+                Case "Horário", "Horario" : ProximoHorario = DateAdd(DateInterval.Day, 1, CDate(UltimaExecucao.ToString("yyyy-MM-dd") & " " & Horario))
             End Select
         Catch ex As Exception
             Throw ex
