@@ -88,7 +88,7 @@ Partial Public Class TCPin
                     CriarEventoDeLog(New Exception("Foi salva uma cópia do arquivo " + PastaDeArquivosDeConfiguracao + "\TCPInconf.xml na mesma pasta para recuperação do arquivo de configuração Backup"))
                     ' The backup overwrites the live configuration only after the damaged file has
                     ' been saved as a _tentativa_ copy, so the bad file can still be inspected.
-                    System.IO.File.Copy(PastaDeArquivosDeConfiguracao + "\TCPInconf_bkp_tmp.xml", PastaDeArquivosDeConfiguracao + "\TCPInconf.xml", True)
+                    System.IO.File.Copy(PastaDeArquivosDeConfiguracao + "\TCPInconf_bkp_tmp.xml", PastaDeArquivosDeConfiguracao + "\TCPinConf.xml", True)
                 End If
                 Try
                     DsTCPIn.ReadXml(PastaDeArquivosDeConfiguracao + "\TCPinConf.xml")
@@ -419,6 +419,8 @@ Partial Public Class TCPin
     End Sub
 
     Protected Overrides Sub OnStop()
+        ' mono-service only calls OnStop when the service stops itself, so its process ends here.
+        If Environment.GetCommandLineArgs()(0).EndsWith("mono-service.exe") Then Environment.Exit(0)
     End Sub
 
     ''' <summary>

@@ -49,12 +49,17 @@ Public Class Servico
 
     Public Property Campo(ByVal Nome As String) As Object
         Get
-            Return GetType(TCPin_Listen.TCPin).GetField(Nome, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Objeto)
+            Return Membro(Nome).GetValue(Objeto)
         End Get
         Set(ByVal value As Object)
-            GetType(TCPin_Listen.TCPin).GetField(Nome, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Objeto, value)
+            Membro(Nome).SetValue(Objeto, value)
         End Set
     End Property
+
+    ''' <summary>A field; a WithEvents field is stored as "_" + its name.</summary>
+    Private Shared Function Membro(ByVal Nome As String) As FieldInfo
+        Return If(GetType(TCPin_Listen.TCPin).GetField(Nome, BindingFlags.Instance Or BindingFlags.NonPublic), GetType(TCPin_Listen.TCPin).GetField("_" & Nome, BindingFlags.Instance Or BindingFlags.NonPublic))
+    End Function
 
     Public Function Chamar(ByVal Nome As String, ParamArray Argumentos() As Object) As Object
         Try
@@ -62,6 +67,19 @@ Public Class Servico
         Catch ex As TargetInvocationException
             Throw ex.InnerException
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Starts the built service under mono-service on this folder, as its users do.
+    ''' </summary>
+    Public Function Hospedar() As Process
+        Dim Bin As String = Arquivo("bin")
+        Directory.CreateDirectory(Bin)
+        For Each Dll In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll").Concat({GetType(TCPin_Listen.TCPin).Assembly.Location})
+            File.Copy(Dll, Path.Combine(Bin, Path.GetFileName(Dll)))
+        Next
+        File.WriteAllText(Path.Combine(Bin, "TCPinListen.exe.config"), "<configuration><appSettings><add key=""PastaDeArquivosDeConfiguracao"" value=""."" /></appSettings></configuration>")
+        Return Process.Start(New ProcessStartInfo("mono-service", "--no-daemon -l:" & Arquivo("lock") & " -d:" & Pasta & " " & Path.Combine(Bin, "TCPinListen.exe")) With {.UseShellExecute = False})
     End Function
 
     Public Sub Iniciar()
