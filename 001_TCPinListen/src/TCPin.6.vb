@@ -37,8 +37,8 @@ Partial Public Class TCPin
             ' Create Xml Document   
             Dim xmlDoc As New XmlDocument
 
-            ' The JSON text comes from the second node of the response array.
-            Dim m_jsonresponse As JObject = JObject.Parse(response(1).InnerTExt)
+            ' The JSON text is the String that cdrSearch returns.
+            Dim m_jsonresponse As JObject = JObject.Parse(response)
 
             Dim ds1 As Data.DataSet
             ' Each top-level JSON property holding an array of row objects becomes one table. Only
