@@ -266,7 +266,7 @@ Partial Public Class TCPin
 
                 Catch ex As Exception
                     CriarEventoDeLog(New Exception(strNomeMySql & " (" & intID.ToString & ") " & ex.Message, ex))
-                    GravaArquivosBuffer(DsTCPIn.Tables("Conf").Rows(intInstanciaMSSql))
+                    GravaArquivosBuffer(drTcpIn)
                 Finally
                     GC.Collect()
                 End Try
@@ -379,7 +379,7 @@ Partial Public Class TCPin
 
                 Catch ex As Exception
                     CriarEventoDeLog(New Exception(strNomeMySql & " (" & intID.ToString & ") " & ex.Message, ex))
-                    GravaArquivosBuffer(DsTCPIn.Tables("Conf").Rows(intInstanciaMSSql))
+                    GravaArquivosBuffer(drTcpIn)
                 Finally
                     GC.Collect()
                 End Try
