@@ -106,7 +106,7 @@ Public Class srvFTPSend
                 blnFullLog = CBool(System.Configuration.ConfigurationManager.AppSettings("FullLog"))
             End If
 
-            If File.Exists(PastaDeArquivosDeConfiguracao & "\TCPInConf.xml") Then
+            If File.Exists(PastaDeArquivosDeConfiguracao & "\TCPinConf.xml") Then
 
                 Try
                     dsFTP.ReadXml(PastaDeArquivosDeConfiguracao & "\TCPinConf.xml")
@@ -116,7 +116,7 @@ Public Class srvFTPSend
                     If Directory.GetFiles(PastaDeArquivosDeConfiguracao, "TCPInconf_tentativa_" & DateTime.Now.ToString("yyyy-MM-dd") & "*").Length = 0 Then
                         File.Copy(Me.PastaDeArquivosDeConfiguracao + "\TCPInconf.xml", PastaDeArquivosDeConfiguracao & "\TCPInconf_tentativa_" & DateTime.Now.ToString("yyyy-MM-dd_HH'h'mm's'ss") & ". xml", True)
                         CriarEventoDeLog(New Exception("Foi salva uma cópia do arquivo " & PastaDeArquivosDeConfiguracao & "\TCPInconf.xml na mesma pasta para recuperação do arquivo de configuração Backup"))
-                        File.Copy(Me.PastaDeArquivosDeConfiguracao + "\TCPInconf_bkp_tmp.xml", PastaDeArquivosDeConfiguracao & "\TCPInconf.xml", True)
+                        File.Copy(Me.PastaDeArquivosDeConfiguracao + "\TCPInconf_bkp_tmp.xml", PastaDeArquivosDeConfiguracao & "\TCPinConf.xml", True)
                     End If
 
                     Try
@@ -232,7 +232,8 @@ Public Class srvFTPSend
     End Sub
 
     Protected Overrides Sub OnStop()
-
+        ' mono-service only calls OnStop when the service stops itself, so its process ends here.
+        If Environment.GetCommandLineArgs()(0).EndsWith("mono-service.exe") Then Environment.Exit(0)
     End Sub
 
 #Region "Inicio do Envio"
@@ -379,7 +380,7 @@ Public Class srvFTPSend
                                                         Try
                                                             Dim Caminho As String = (PastaCorrente & Arquivo)
 
-                                                            stFtp.PutFile(Arquivo, Arquivo.Substring(Arquivo.LastIndexOf("\") + 1, (Caminho.Length - (Caminho.LastIndexOf("\") + 1))), Starksoft.Net.Ftp.FileAction.Create)
+                                                            stFtp.PutFile(Arquivo, Path.GetFileName(Arquivo), Starksoft.Net.Ftp.FileAction.Create)
 
                                                             If blnFullLog Then CriarEventoDeLog(New Exception("Enviado Arquivo " & Caminho & " - " & r("DescricaoColeta") & " - " & r("TipoColeta") & " última Leitura: " & r("UltimaExecucao").ToString))
 
@@ -389,7 +390,7 @@ Public Class srvFTPSend
                                                                 Directory.CreateDirectory(r("Destino") & "bkp")
                                                             End If
 
-                                                            PastaCorrente = r("Destino") & "bkp\" & Arquivo.Substring(Arquivo.LastIndexOf("\"), (Arquivo.Length - Arquivo.LastIndexOf("\")))
+                                                            PastaCorrente = r("Destino") & "bkp\" & Path.GetFileName(Arquivo)
 
                                                             System.IO.File.Move(Arquivo, PastaCorrente)
 
@@ -1062,7 +1063,7 @@ Public Class srvFTPSend
                                                     Directory.CreateDirectory(r("Destino") & "bkp")
                                                 End If
 
-                                                PastaDeEnvio = r("Destino") & "bkp\" & NomeDoArquivoParaEnvio.Substring(Arquivo.LastIndexOf("\"), (NomeDoArquivoParaEnvio.Length - NomeDoArquivoParaEnvio.LastIndexOf("\")))
+                                                PastaDeEnvio = r("Destino") & "bkp\" & NomeDoArquivoParaEnvio.Substring(NomeDoArquivoParaEnvio.LastIndexOf("\"), (NomeDoArquivoParaEnvio.Length - NomeDoArquivoParaEnvio.LastIndexOf("\")))
 
                                                 File.Move(NomeDoArquivoParaEnvio, PastaDeEnvio)
 
@@ -1361,7 +1362,7 @@ Public Class srvFTPSend
 
                                 If Not r("Destino").ToString.Trim.EndsWith("\") Then r("Destino") = r("Destino").ToString.Trim + "\"
 
-                                stFtp.PutFile(Arquivo, Arquivo.Substring(Arquivo.LastIndexOf("\") + 1, (Caminho.Length - (Caminho.LastIndexOf("\") + 1))), Starksoft.Net.Ftp.FileAction.Create)
+                                stFtp.PutFile(Arquivo, Path.GetFileName(Arquivo), Starksoft.Net.Ftp.FileAction.Create)
                                 If blnFullLog Then CriarEventoDeLog(New Exception("Enviado Arquivo " & Arquivo & " - " & r("DescricaoColeta") & " - " & r("TipoColeta") & " última Leitura: " & r("UltimaExecucao").ToString))
 
                                 If Not Directory.Exists(r("Destino") & "bkp") Then
@@ -1371,7 +1372,7 @@ Public Class srvFTPSend
                                 If Not Directory.Exists(r("Destino") & "bkp\" & objArquivo.CreationTime.ToString("yyyyMM")) Then
                                     Directory.CreateDirectory(r("Destino") & "bkp\" & objArquivo.CreationTime.ToString("yyyyMM"))
                                 End If
-                                PastaCorrente = r("Destino") & "bkp\" & objArquivo.CreationTime.ToString("yyyyMM") & "\" & Arquivo.Substring(Arquivo.LastIndexOf("\") + 1, (Caminho.Length - (Caminho.LastIndexOf("\") + 1)))
+                                PastaCorrente = r("Destino") & "bkp\" & objArquivo.CreationTime.ToString("yyyyMM") & "\" & Path.GetFileName(Arquivo)
                                 'then move the file to another folder
                                 If System.IO.File.Exists(PastaCorrente) Then
                                     PastaCorrente = PastaCorrente.Insert(PastaCorrente.Length - 4, "_" & DateTime.Now.ToString("yyyyMMddHmmss"))
