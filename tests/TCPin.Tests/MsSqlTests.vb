@@ -1,5 +1,4 @@
 Imports System.IO
-Imports MySql.Data.MySqlClient
 Imports Xunit
 
 ''' <summary>
@@ -39,7 +38,7 @@ Public Class MsSqlTests
             Passar(S)
             Assert.Empty(Directory.GetFiles(Saida(S, "")))
             Assert.DoesNotContain(Nome, Servico.LogDesde(Log))
-            Executar("INSERT INTO " & T & " SELECT seq, CONCAT('n', seq) FROM seq_101_to_102")
+            MySqlTests.Executar("INSERT INTO " & T & " SELECT seq, CONCAT('n', seq) FROM seq_101_to_102")
             Passar(S, True)
             Assert.Equal(Linhas(101, 102), File.ReadAllText(Saida(S, "TAB.tmp")))
         End Using
@@ -108,20 +107,14 @@ Public Class MsSqlTests
     ''' <summary>A new table (id INT key, nome) with Quantas rows, keys from 101, nome "n" &amp; id.</summary>
     Private Shared Function Tabela(ByVal Quantas As Integer) As String
         Dim Nome As String = "m" & Guid.NewGuid().ToString("N")
-        Executar("CREATE TABLE " & Nome & " (id INT PRIMARY KEY, nome VARCHAR(40)) SELECT seq AS id, CONCAT('n', seq) AS nome FROM seq_101_to_1000 LIMIT " & Quantas)
+        MySqlTests.Executar("CREATE TABLE " & Nome & " (id INT PRIMARY KEY, nome VARCHAR(40)) SELECT seq AS id, CONCAT('n', seq) AS nome FROM seq_101_to_1000 LIMIT " & Quantas)
         Return Nome
     End Function
 
     Private Shared Function Procedimento() As String
         Dim Nome As String = "q" & Guid.NewGuid().ToString("N")
-        Executar("CREATE PROCEDURE " & Nome & "() SELECT 'a' AS x, 7 AS y UNION ALL SELECT 'b', NULL")
+        MySqlTests.Executar("CREATE PROCEDURE " & Nome & "() SELECT 'a' AS x, 7 AS y UNION ALL SELECT 'b', NULL")
         Return Nome
     End Function
 
-    Private Shared Sub Executar(ByVal Sql As String)
-        Using Conexao As New MySqlConnection("Server=127.0.0.1;Port=3306;Database=tcpin;Uid=tcpin;Pwd=tcpin")
-            Conexao.Open()
-            Call New MySqlCommand(Sql, Conexao).ExecuteNonQuery()
-        End Using
-    End Sub
 End Class

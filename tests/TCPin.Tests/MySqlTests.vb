@@ -176,7 +176,7 @@ Public Class MySqlTests
         Next
     End Sub
 
-    Private Shared Sub Executar(ByVal Sql As String, ByVal ParamArray Valores() As Object)
+    Friend Shared Sub Executar(ByVal Sql As String, ByVal ParamArray Valores() As Object)
         Using Conexao As New MySqlConnection("Server=127.0.0.1;Port=3306;Database=tcpin;Uid=tcpin;Pwd=tcpin")
             Conexao.Open()
             Dim Comando As New MySqlCommand(Sql, Conexao)
