@@ -62,7 +62,9 @@ Public Class StartTests
         Using S As New Servico({"ID=1", "TipoColeta=GET-HTTP", "GET-HTTP=http://127.0.0.1:1/"})
             File.WriteAllText(S.Arquivo("LANSARA-Coleta-TCP-OFF"), "")
             Using Host As Process = S.Hospedar()
-                Assert.True(Host.WaitForExit(30000))
+                Dim Parou As Boolean = Host.WaitForExit(30000)
+                If Not Parou Then Host.Kill()
+                Assert.True(Parou)
             End Using
             Assert.False(File.Exists(S.Arquivo("LANSARA-Coleta-TCP-OFF")))
         End Using
