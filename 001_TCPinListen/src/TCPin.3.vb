@@ -499,7 +499,7 @@ Partial Public Class TCPin
     ''' The table's highest key; 0 for an empty table.
     ''' </summary>
     Private Function RetornaMax(ByVal MySqlTabela As String, ByVal MySqlChave As String) As Long
-        Dim Resultado As DataTable = ConsultaMySql(New MySqlCommand("SELECT MAX(" & MySqlChave & ") FROM " & MySqlTabela, mSqlConn))
+        Dim Resultado As DataTable = Consulta(New MySqlDataAdapter(New MySqlCommand("SELECT MAX(" & MySqlChave & ") FROM " & MySqlTabela, mSqlConn)))
         Return IIf(IsDBNull(Resultado.Rows(0)(0)), 0, Resultado.Rows(0)(0))
     End Function
 
@@ -512,7 +512,7 @@ Partial Public Class TCPin
         Comando.Parameters.AddWithValue("@de", de)
         Comando.Parameters.AddWithValue("@ate", ate)
         Comando.Parameters.AddWithValue("@qtde", intQtdeRegistrosPorVez)
-        Return ConsultaMySql(Comando)
+        Return Consulta(New MySqlDataAdapter(Comando))
     End Function
 
     ''' <summary>
@@ -521,14 +521,18 @@ Partial Public Class TCPin
     Private Function RetornaProcedureMySql(ByVal MySqlTabela As String, ByVal MySqlCampos As String, ByVal MySqlChave As String, ByVal de As Long, ByVal ate As Long) As DataTable
         Dim Comando As New MySqlCommand(MySqlTabela, mSqlConn)
         Comando.CommandType = CommandType.StoredProcedure
-        Return ConsultaMySql(Comando)
+        Return Consulta(New MySqlDataAdapter(Comando))
     End Function
 
-    Private Function ConsultaMySql(ByVal Comando As MySqlCommand) As DataTable
-        ConsultaMySql = New DataTable
-        Comando.CommandTimeout = intSQLCmdTimeout
-        Using Adaptador As New MySqlDataAdapter(Comando)
-            Adaptador.Fill(ConsultaMySql)
+    ''' <summary>
+    ''' The result of the adapter's command (MySQL or Microsoft SQL), run with CommandTimeout =
+    ''' intSQLCmdTimeout.
+    ''' </summary>
+    Private Function Consulta(ByVal Adaptador As System.Data.Common.DbDataAdapter) As DataTable
+        Consulta = New DataTable
+        Adaptador.SelectCommand.CommandTimeout = intSQLCmdTimeout
+        Using Adaptador
+            Adaptador.Fill(Consulta)
         End Using
     End Function
 

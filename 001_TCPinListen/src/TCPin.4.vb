@@ -456,7 +456,7 @@ Partial Public Class TCPin
     ''' The key just before the table's first row, MIN(key) - 1; 0 for an empty table.
     ''' </summary>
     Private Function RetornaMinMSSql(ByVal MySqlTabela As String, ByVal MySqlChave As String) As Long
-        Dim Resultado As DataTable = ConsultaMSSql(New SqlClient.SqlCommand("SELECT MIN(" & MySqlChave & ") - 1 FROM " & MySqlTabela, SqlConn))
+        Dim Resultado As DataTable = Consulta(New SqlClient.SqlDataAdapter(New SqlClient.SqlCommand("SELECT MIN(" & MySqlChave & ") - 1 FROM " & MySqlTabela, SqlConn)))
         Return IIf(IsDBNull(Resultado.Rows(0)(0)), 0, Resultado.Rows(0)(0))
     End Function
 
@@ -464,7 +464,7 @@ Partial Public Class TCPin
     ''' MAX(key); 0 for an empty table.
     ''' </summary>
     Private Function RetornaMaxMSSql(ByVal MySqlTabela As String, ByVal MySqlChave As String) As Long
-        Dim Resultado As DataTable = ConsultaMSSql(New SqlClient.SqlCommand("SELECT MAX(" & MySqlChave & ") FROM " & MySqlTabela, SqlConn))
+        Dim Resultado As DataTable = Consulta(New SqlClient.SqlDataAdapter(New SqlClient.SqlCommand("SELECT MAX(" & MySqlChave & ") FROM " & MySqlTabela, SqlConn)))
         Return IIf(IsDBNull(Resultado.Rows(0)(0)), 0, Resultado.Rows(0)(0))
     End Function
 
@@ -476,7 +476,7 @@ Partial Public Class TCPin
         Comando.Parameters.AddWithValue("@qtde", qtde)
         Comando.Parameters.AddWithValue("@de", de)
         Comando.Parameters.AddWithValue("@ate", ate)
-        Return ConsultaMSSql(Comando)
+        Return Consulta(New SqlClient.SqlDataAdapter(Comando))
     End Function
 
     ''' <summary>
@@ -485,14 +485,6 @@ Partial Public Class TCPin
     Private Function RetornaProcedureMSSql(ByVal MySqlTabela As String, ByVal MySqlCampos As String, ByVal MySqlChave As String, ByVal de As Long, ByVal ate As Long) As DataTable
         Dim Comando As New SqlClient.SqlCommand(MySqlTabela, SqlConn)
         Comando.CommandType = CommandType.StoredProcedure
-        Return ConsultaMSSql(Comando)
-    End Function
-
-    Private Function ConsultaMSSql(ByVal Comando As SqlClient.SqlCommand) As DataTable
-        ConsultaMSSql = New DataTable
-        Comando.CommandTimeout = intSQLCmdTimeout
-        Using Adaptador As New SqlClient.SqlDataAdapter(Comando)
-            Adaptador.Fill(ConsultaMSSql)
-        End Using
+        Return Consulta(New SqlClient.SqlDataAdapter(Comando))
     End Function
 End Class
