@@ -152,7 +152,7 @@ Partial Public Class TCPin
                                                 strWhere = mdrwConfiguracao("FiltrarArquivosColuna").ToString & " Like '" & mValorParaFiltro & "'"
                                             Else
                                                 If mValorParaFiltro.Contains("Not ") Then
-                                                    strWhere = mdrwConfiguracao("FiltrarArquivosColuna").ToString & " Not Like '" & mValorParaFiltro & "'"
+                                                    strWhere = mdrwConfiguracao("FiltrarArquivosColuna").ToString & " Not Like '" & mValorParaFiltro.Replace("Not ", "") & "'"
                                                 Else
                                                     strWhere = mdrwConfiguracao("FiltrarArquivosColuna").ToString & " = '" & mValorParaFiltro & "'"
                                                 End If
@@ -504,14 +504,12 @@ Partial Public Class TCPin
     End Function
 
     ''' <summary>
-    ''' The configured fields of the rows whose key is from de to ate, in key order, at most
-    ''' intQtdeRegistrosPorVez rows.
+    ''' The configured fields of the rows whose key is from de to ate, in key order.
     ''' </summary>
     Private Function RetornaTabela(ByVal MySqlCampos As String, ByVal MySqlTabela As String, ByVal MySqlChave As String, ByVal de As Long, ByVal ate As Long) As DataTable
-        Dim Comando As New MySqlCommand("SELECT " & MySqlCampos & " FROM " & MySqlTabela & " WHERE " & MySqlChave & " BETWEEN @de AND @ate ORDER BY " & MySqlChave & " LIMIT @qtde", mSqlConn)
+        Dim Comando As New MySqlCommand("SELECT " & MySqlCampos & " FROM " & MySqlTabela & " WHERE " & MySqlChave & " BETWEEN @de AND @ate ORDER BY " & MySqlChave, mSqlConn)
         Comando.Parameters.AddWithValue("@de", de)
         Comando.Parameters.AddWithValue("@ate", ate)
-        Comando.Parameters.AddWithValue("@qtde", intQtdeRegistrosPorVez)
         Return Consulta(New MySqlDataAdapter(Comando))
     End Function
 

@@ -180,7 +180,7 @@ Partial Public Class TCPin
                                             If strFiltro.Contains("%") Then
                                                 strFiltrar = drTcpIn.Item("FiltrarArquivosColuna").ToString & " Like '" & strFiltro & "'"
                                             ElseIf strFiltro.Contains("Not ") Then
-                                                strFiltrar = drTcpIn.Item("FiltrarArquivosColuna").ToString & " Not Like '" & strFiltro & "'"
+                                                strFiltrar = drTcpIn.Item("FiltrarArquivosColuna").ToString & " Not Like '" & strFiltro.Replace("Not ", "") & "'"
                                             Else
                                                 strFiltrar = drTcpIn.Item("FiltrarArquivosColuna").ToString & " = '" & strFiltro & "'"
                                             End If

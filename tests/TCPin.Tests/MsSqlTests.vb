@@ -12,12 +12,12 @@ Public Class MsSqlTests
     Public Sub FirstPassStartsAtTheFirstKeyRowsAreAppendedFilteredAndTheKeySaved()
         Dim T As String = Tabela(3)
         Using S As New Servico(Linha(1, "Microsoft SQL 2005/2008", T, "TAB"),
-                               Linha(2, "Microsoft SQL 2005/2008", T, "FIL").Concat({"FiltrarArquivos=True", "FiltrarArquivosColuna=nome", "FiltrarArquivosValores=n102|n10%"}).ToArray())
+                               Linha(2, "Microsoft SQL 2005/2008", T, "FIL").Concat({"FiltrarArquivos=True", "FiltrarArquivosColuna=nome", "FiltrarArquivosValores=n102|n10%|Not n101"}).ToArray())
             File.WriteAllText(Saida(S, "TAB.tmp"), "0;antigo;" & vbCrLf)
             S.Iniciar()
             Passar(S)
             Assert.Equal("0;antigo;" & vbCrLf & Linhas(101, 103), File.ReadAllText(Saida(S, "TAB.tmp")))
-            Assert.Equal("102;n102;|101;n101;|102;n102;|103;n103;", String.Join("|", File.ReadAllLines(Saida(S, "FIL.tmp"))))
+            Assert.Equal("102;n102;|101;n101;|102;n102;|103;n103;|102;n102;|103;n103;", String.Join("|", File.ReadAllLines(Saida(S, "FIL.tmp"))))
             Dim Chaves As New DataSet
             Chaves.ReadXml(S.Arquivo("TCPChaves.xml"))
             Assert.Equal("103", Chaves.Tables("Chaves").Select("ID = '1'")(0)("MySqlChaveUV"))

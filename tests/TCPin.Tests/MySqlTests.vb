@@ -15,6 +15,7 @@ Public Class MySqlTests
             Dim Tmp As String = Path.Combine(S.Pasta, "saida", "TAB.tmp")
             File.WriteAllText(Tmp, "0;antigo;" & vbCrLf)
             S.Iniciar()
+            S.Campo("intQtdeRegistrosPorVez") = 1 ' QtdeRegistrosPorVez below the two new rows
             Passar(S)
             Assert.Equal("0;antigo;" & vbCrLf & "2;beta;" & vbCrLf & "3;gama;" & vbCrLf, File.ReadAllText(Tmp))
             Dim Chaves As New DataSet
@@ -46,14 +47,14 @@ Public Class MySqlTests
         End Using
     End Sub
 
-    ''' <summary>"|" separates the values; "%" matches by Like; "Not " by Not Like on the whole value.</summary>
+    ''' <summary>"|" separates the values; "%" matches by Like; "Not " by Not Like on the rest of the value.</summary>
     <Theory>
     <InlineData("beta", "2;beta;")>
     <InlineData("g%", "3;gama;")>
-    <InlineData("Not beta", "1;alfa;|2;beta;|3;gama;")>
+    <InlineData("Not beta", "1;alfa;|3;gama;")>
     <InlineData("gama|g%", "3;gama;|3;gama;")>
     Public Sub FiltrarArquivosWritesTheRowsEachValueMatches(ByVal Valores As String, ByVal Linhas As String)
-        Dim T As String = Tabela("alfa", "beta", "gama", "Not beta")
+        Dim T As String = Tabela("alfa", "beta", "gama")
         Using S As New Servico({"ID=1", "TipoColeta=MYSQL", "MySqlTabela=" & T, "MySqlCampos=id, nome", "MySqlChave=id", "IdentificacaoDeArquivo=TAB",
                                 "FiltrarArquivos=True", "FiltrarArquivosColuna=nome", "FiltrarArquivosValores=" & Valores})
             S.Iniciar()
