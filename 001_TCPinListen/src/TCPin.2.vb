@@ -419,8 +419,15 @@ Partial Public Class TCPin
     End Sub
 
     Protected Overrides Sub OnStop()
-        ' mono-service only calls OnStop when the service stops itself, so its process ends here.
-        If Environment.GetCommandLineArgs()(0).EndsWith("mono-service.exe") Then Environment.Exit(0)
+        ' mono-service calls OnStop on SIGTERM, and Stop calls it when the service stops itself;
+        ' either way its process ends here, and the -l: lock file that mono-service would remove
+        ' on its way out goes first, so that the same command starts the service again.
+        If Environment.GetCommandLineArgs()(0).EndsWith("mono-service.exe") Then
+            For Each Argumento As String In Environment.GetCommandLineArgs()
+                If Argumento.StartsWith("-l:") Then File.Delete(Argumento.Substring(3))
+            Next
+            Environment.Exit(0)
+        End If
     End Sub
 
     ''' <summary>

@@ -232,8 +232,15 @@ Public Class srvFTPSend
     End Sub
 
     Protected Overrides Sub OnStop()
-        ' mono-service only calls OnStop when the service stops itself, so its process ends here.
-        If Environment.GetCommandLineArgs()(0).EndsWith("mono-service.exe") Then Environment.Exit(0)
+        ' mono-service calls OnStop on SIGTERM, and Stop calls it when the service stops itself;
+        ' either way its process ends here, and the -l: lock file that mono-service would remove
+        ' on its way out goes first, so that the same command starts the service again.
+        If Environment.GetCommandLineArgs()(0).EndsWith("mono-service.exe") Then
+            For Each Argumento As String In Environment.GetCommandLineArgs()
+                If Argumento.StartsWith("-l:") Then File.Delete(Argumento.Substring(3))
+            Next
+            Environment.Exit(0)
+        End If
     End Sub
 
 #Region "Inicio do Envio"
@@ -575,7 +582,7 @@ Public Class srvFTPSend
                                                                             If item.Size = info.Length Then
                                                                                 Dim objArquivoBin As New System.IO.FileInfo(r("Destino") & item.Name)
 
-                                                                                If System.IO.File.Exists(r("Destino") & item.Name) Then System.IO.File.Delete(r("Destino") & item.Name)
+                                                                                If System.IO.File.Exists(sub_destino & item.Name) Then System.IO.File.Delete(sub_destino & item.Name)
                                                                                 System.IO.File.Move(Destino & item.Name, sub_destino & item.Name)
 
                                                                                 Dim rw As DataRow = Me.dsSync.Tables(0).NewRow
@@ -594,7 +601,7 @@ Public Class srvFTPSend
 
                                                                             Dim objArquivoBin As New System.IO.FileInfo(r("Destino") & item.Name)
 
-                                                                            If System.IO.File.Exists(r("Destino") & item.Name) Then System.IO.File.Delete(r("Destino") & item.Name)
+                                                                            If System.IO.File.Exists(sub_destino & item.Name) Then System.IO.File.Delete(sub_destino & item.Name)
                                                                             System.IO.File.Move(Destino & item.Name, sub_destino & item.Name)
 
                                                                             Dim rw As DataRow = Me.dsSync.Tables(0).NewRow

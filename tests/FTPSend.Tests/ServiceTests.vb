@@ -17,15 +17,21 @@ Public Class ServiceTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub StopFileSavesTheConfigAndStopsTheHostedService()
+    ''' <summary>The stop file (config saved, file deleted) or SIGTERM ends the hosted service and removes its lock file.</summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub StopFileOrSigtermStopsTheHostedServiceAndLeavesNoLockFile(ByVal PorArquivo As Boolean)
         Using S As New Servico({"ID=3"})
-            File.WriteAllText(S.Arquivo("LANSARA-Coleta-FTP-OFF"), "")
+            If PorArquivo Then File.WriteAllText(S.Arquivo("LANSARA-Coleta-FTP-OFF"), "")
             Using Host As Process = S.Hospedar()
+                If Not PorArquivo Then S.Terminar(Host)
                 Dim Parou As Boolean = Host.WaitForExit(30000)
                 If Not Parou Then Host.Kill()
                 Assert.True(Parou)
             End Using
+            Assert.False(File.Exists(S.Arquivo("lock")))
+            If Not PorArquivo Then Return
             Assert.False(File.Exists(S.Arquivo("LANSARA-Coleta-FTP-OFF")))
             Assert.Equal(File.ReadAllText(S.Arquivo("TCPinConf_bkp_tmp.xml")), File.ReadAllText(S.Arquivo("TCPinConf.xml")))
         End Using

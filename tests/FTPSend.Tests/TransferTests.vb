@@ -40,9 +40,10 @@ Public Class TransferTests
         Using S As New Servico({"TipoColeta=FTP Sync", "Recursivo=True", "CopiarEstrutura=True"})
             Servico.Criar(Path.Combine(S.Remota, "c1.txt"))
             Servico.Criar(Path.Combine(S.Remota, "sub", "deep", "c2.txt"))
+            Servico.Criar(Path.Combine(S.Remota, "sub", "deep", "c1.txt"), TimeSpan.FromMinutes(10)) ' same name, other date
             S.Iniciar()
             S.Rodar()
-            Assert.Equal({"c1.txt", Path.Combine("sub", "deep", "c2.txt")}, Servico.Arquivos(S.Destino))
+            Assert.Equal({"c1.txt", Path.Combine("sub", "deep", "c1.txt"), Path.Combine("sub", "deep", "c2.txt")}, Servico.Arquivos(S.Destino))
         End Using
     End Sub
 

@@ -82,6 +82,13 @@ Public Class Servico
         Return Process.Start(New ProcessStartInfo("mono-service", "--no-daemon -l:" & Arquivo("lock") & " -d:" & Pasta & " " & Path.Combine(Bin, "TCPinListen.exe")) With {.UseShellExecute = False})
     End Function
 
+    ''' <summary>Sends SIGTERM, as `kill` does, once mono-service has started the service.</summary>
+    Public Sub Terminar(ByVal Host As Process)
+        Threading.SpinWait.SpinUntil(Function() File.Exists(Arquivo("lock")), 30000)
+        Threading.Thread.Sleep(3000)
+        Process.Start("kill", Host.Id.ToString()).WaitForExit()
+    End Sub
+
     Public Sub Iniciar()
         Chamar("OnStart", New Object() {New String() {}})
     End Sub

@@ -57,16 +57,21 @@ Public Class StartTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub StopFileStopsTheHostedServiceAndIsDeleted()
+    ''' <summary>The stop file (deleted) or SIGTERM ends the hosted service and removes its lock file.</summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub StopFileOrSigtermStopsTheHostedServiceAndLeavesNoLockFile(ByVal PorArquivo As Boolean)
         Using S As New Servico({"ID=1", "TipoColeta=GET-HTTP", "GET-HTTP=http://127.0.0.1:1/"})
-            File.WriteAllText(S.Arquivo("LANSARA-Coleta-TCP-OFF"), "")
+            If PorArquivo Then File.WriteAllText(S.Arquivo("LANSARA-Coleta-TCP-OFF"), "")
             Using Host As Process = S.Hospedar()
+                If Not PorArquivo Then S.Terminar(Host)
                 Dim Parou As Boolean = Host.WaitForExit(30000)
                 If Not Parou Then Host.Kill()
                 Assert.True(Parou)
             End Using
             Assert.False(File.Exists(S.Arquivo("LANSARA-Coleta-TCP-OFF")))
+            Assert.False(File.Exists(S.Arquivo("lock")))
         End Using
     End Sub
 End Class
