@@ -545,6 +545,7 @@ Partial Public Class TCPin
     ''' </summary>
     Private Sub tmr1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmr1.Elapsed
         Try
+            If File.Exists(PastaDeArquivosDeConfiguracao & "\LANSARA-Coleta-TCP-OFF") Then File.Delete(PastaDeArquivosDeConfiguracao & "\LANSARA-Coleta-TCP-OFF") : Me.Stop() : Exit Sub
             For Each RID As DataRow In DsTCPIn.Tables("Conf").Select("TipoColeta = 'TCP/IP'")
                 Dim Buffer As String = Nothing
                 SyncLock Me
@@ -574,6 +575,7 @@ Partial Public Class TCPin
     ''' srlPort to srlPort4 serve Conf rows 0 to 3; what each open port holds is written for its row.
     ''' </summary>
     Private Sub tmrSerial_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrSerial.Elapsed
+        If File.Exists(PastaDeArquivosDeConfiguracao & "\LANSARA-Coleta-TCP-OFF") Then File.Delete(PastaDeArquivosDeConfiguracao & "\LANSARA-Coleta-TCP-OFF") : Me.Stop() : Exit Sub
         Dim Portas() As System.IO.Ports.SerialPort = {srlPort, srlPort2, srlPort3, srlPort4}
         For i As Integer = 0 To Portas.Length - 1
             Try

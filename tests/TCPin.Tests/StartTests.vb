@@ -74,4 +74,19 @@ Public Class StartTests
             Assert.False(File.Exists(S.Arquivo("lock")))
         End Using
     End Sub
+
+    ''' <summary>A config of TCP/IP or serial rows alone has only these ticks: each sees the stop file first.</summary>
+    <Theory>
+    <InlineData("tmr1_Elapsed", "TCP/IP")>
+    <InlineData("tmrSerial_Elapsed", "SERIAL")>
+    Public Sub TcpAndSerialTicksDeleteTheStopFileAndWriteNothing(ByVal Handler As String, ByVal Tipo As String)
+        Using S As New Servico({"ID=0", "TipoColeta=" & Tipo})
+            S.Iniciar()
+            S.Campo("strBuffer1") = "linha" & vbCrLf
+            File.WriteAllText(S.Arquivo("LANSARA-Coleta-TCP-OFF"), "")
+            S.Disparar(Handler)
+            Assert.False(File.Exists(S.Arquivo("LANSARA-Coleta-TCP-OFF")))
+            Assert.Empty(S.Saidas())
+        End Using
+    End Sub
 End Class
