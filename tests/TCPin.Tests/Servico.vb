@@ -1,6 +1,9 @@
 Imports System.IO
 Imports System.Reflection
 
+' The tests share the log file, so they run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Runs the TCPin service object as its host does (OnStart, then the timers' handlers), on a
 ''' configuration folder of its own made from the Conf rows given.
