@@ -53,6 +53,9 @@ Public Class TransferTests
     Public Sub SyncSkipsFilesOlderThanIgnorarArquivosAndTodaysWithDeOntem(ByVal Tipo As String)
         Using S As New Servico({"TipoColeta=" & Tipo, "IgnorarArquivos=7 Dias", "DeOntem=True"})
             Dim Remota As String = If(Tipo = "FTP Sync", S.Remota, S.RemotaSftp)
+            ' Before 00:06 a file 6 minutes old is yesterday's, so wait until the day is 7 minutes old.
+            Dim Espera As TimeSpan = TimeSpan.FromMinutes(7) - Date.Now.TimeOfDay
+            If Espera > TimeSpan.Zero Then Threading.Thread.Sleep(Espera)
             Servico.Criar(Path.Combine(Remota, "dez.txt"), TimeSpan.FromDays(10))
             Servico.Criar(Path.Combine(Remota, "tres.txt"), TimeSpan.FromDays(3))
             Servico.Criar(Path.Combine(Remota, "hoje.txt"), TimeSpan.FromMinutes(6))
