@@ -75,10 +75,11 @@ Public Class MonitorProcessos
                 If Configuration.ConfigurationManager.AppSettings("ArquivoDeConfiguracao") IsNot Nothing Then
                     ArquivoDeConfiguracao = Configuration.ConfigurationManager.AppSettings("ArquivoDeConfiguracao")
                 Else
-                    ' This is a relative path, so it resolves against the process's current
-                    ' directory, not the executable's folder.
                     ArquivoDeConfiguracao = "monitorprocessos.xml"
                 End If
+                ' A relative path resolves against the executable's folder, not the process's
+                ' current directory (the system folder under the service manager).
+                ArquivoDeConfiguracao = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ArquivoDeConfiguracao)
 
                 If System.IO.File.Exists(ArquivoDeConfiguracao) Then
                     DsProcessos.ReadXml(ArquivoDeConfiguracao)
@@ -142,7 +143,7 @@ Public Class MonitorProcessos
         End Try
     End Sub
     Protected Overrides Sub OnStop()
-        ' Add code here to perform any tear-down necessary to stop your service.
+        tmrTick.Stop()
     End Sub
 
 

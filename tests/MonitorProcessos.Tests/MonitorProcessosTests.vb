@@ -20,6 +20,8 @@ Public Class MonitorProcessosTests
 
     Private ReadOnly Pasta As String = Path.Combine(Path.GetTempPath(), "monitorprocessos-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly PastaOriginal As String = Environment.CurrentDirectory
+    ' The list sits beside the assembly whatever the current directory is.
+    Private Shared ReadOnly ArquivoLista As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "monitorprocessos.xml")
     Private Shared ReadOnly Tipo As Type = GetType(Monitor_de_Processos.MonitorProcessos)
     Private ReadOnly Servico As New Monitor_de_Processos.MonitorProcessos
 
@@ -33,6 +35,7 @@ Public Class MonitorProcessosTests
         Timer.Stop()
         Environment.CurrentDirectory = PastaOriginal
         Directory.Delete(Pasta, True)
+        File.Delete(ArquivoLista)
     End Sub
 
     Private ReadOnly Property Timer As Timers.Timer
@@ -66,7 +69,7 @@ Public Class MonitorProcessosTests
     Public Sub ListaAusente_GravadaComAsTresColunas_ServicosNaoListadosAqui()
         Iniciar()
 
-        Assert.True(File.Exists(Path.Combine(Pasta, "monitorprocessos.xml")))
+        Assert.True(File.Exists(ArquivoLista))
         Assert.Equal({"Computador", "Nome", "NomeServico"}, Processos.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal(0, Processos.Rows.Count)
         Assert.Contains("ServiceController.GetServices", Assert.Single(Registros()))
@@ -74,11 +77,11 @@ Public Class MonitorProcessosTests
 
     <Fact>
     Public Sub ListaPresente_LidaEDeixadaComoEsta()
-        File.WriteAllText("monitorprocessos.xml", Lista)
+        File.WriteAllText(ArquivoLista, Lista)
 
         Iniciar()
 
-        Assert.Equal(Lista, File.ReadAllText("monitorprocessos.xml"))
+        Assert.Equal(Lista, File.ReadAllText(ArquivoLista))
         Assert.Equal(2, Processos.Rows.Count)
         Assert.Empty(Registros())
     End Sub
@@ -87,7 +90,7 @@ Public Class MonitorProcessosTests
     <Fact>
     Public Sub Passo_UmaTentativaRegistradaPorLinhaDaLista()
         Iniciar()
-        File.WriteAllText("monitorprocessos.xml", Lista)
+        File.WriteAllText(ArquivoLista, Lista)
 
         Passo()
 
@@ -101,9 +104,9 @@ Public Class MonitorProcessosTests
     <InlineData("<Processos />", 0)>
     <InlineData(Nothing, 1)>
     Public Sub Passo_ListaVaziaOuAusente(ByVal conteudo As String, ByVal registrosEsperados As Integer)
-        File.WriteAllText("monitorprocessos.xml", Lista)
+        File.WriteAllText(ArquivoLista, Lista)
         Iniciar()
-        If conteudo Is Nothing Then File.Delete("monitorprocessos.xml") Else File.WriteAllText("monitorprocessos.xml", conteudo)
+        If conteudo Is Nothing Then File.Delete(ArquivoLista) Else File.WriteAllText(ArquivoLista, conteudo)
 
         Passo()
 
