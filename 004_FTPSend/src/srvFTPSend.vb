@@ -122,7 +122,7 @@ Public Class srvFTPSend
                     Try
                         dsFTP.ReadXml(PastaDeArquivosDeConfiguracao & "\TCPinConf.xml")
                     Catch exx As Exception
-                        CriarEventoDeLog(New Exception("Não foi possivel carregar o arquivo de configuração " & PastaDeArquivosDeConfiguracao & "\TCPInconf_bkp_tmp.xml do serviço !LANSARA FTPSend, mesmo após tentativa de recuperação do backup automático" & vbNewLine & ex.Message & vbNewLine & ex.StackTrace))
+                        CriarEventoDeLog(New Exception("Não foi possivel carregar o arquivo de configuração " & PastaDeArquivosDeConfiguracao & "\TCPInconf_bkp_tmp.xml do serviço !LANSARA FTPSend, mesmo após tentativa de recuperação do backup automático" & vbNewLine & exx.Message & vbNewLine & exx.StackTrace))
                         Me.Stop()
                     End Try
 
@@ -141,8 +141,10 @@ Public Class srvFTPSend
                     CriarEventoDeLog(New Exception("Não foi possivel carregar o arquivo de configuração " & PastaDeArquivosDeConfiguracao & "\FTPSendSync_bkp_tmp.xml do serviço !LANSARA FTPSend, Iniciada tentativa de recuperação do backup"))
 
                     If Directory.GetFiles(PastaDeArquivosDeConfiguracao, "FTPSendSync_bkp_tmp.xml").Length = 1 Then
-                        File.Copy(Me.PastaDeArquivosDeConfiguracao + "\FTPSendSync.xml", PastaDeArquivosDeConfiguracao & "\FTPSendSync_tentativa_" & DateTime.Now.ToString("yyyy-MM-dd_HH'h'mm's'ss") & ". xml", True)
-                        CriarEventoDeLog(New Exception("Foi salva uma cópia do arquivo " & PastaDeArquivosDeConfiguracao & "\FTPSendSync.xml na mesma pasta para recuperação do arquivo de configuração Backup"))
+                        If File.Exists(PastaDeArquivosDeConfiguracao & "\FTPSendSync.xml") Then
+                            File.Copy(Me.PastaDeArquivosDeConfiguracao + "\FTPSendSync.xml", PastaDeArquivosDeConfiguracao & "\FTPSendSync_tentativa_" & DateTime.Now.ToString("yyyy-MM-dd_HH'h'mm's'ss") & ". xml", True)
+                            CriarEventoDeLog(New Exception("Foi salva uma cópia do arquivo " & PastaDeArquivosDeConfiguracao & "\FTPSendSync.xml na mesma pasta para recuperação do arquivo de configuração Backup"))
+                        End If
                         File.Copy(Me.PastaDeArquivosDeConfiguracao + "\FTPSendSync_bkp_tmp.xml", PastaDeArquivosDeConfiguracao & "\FTPSendSync.xml", True)
                     End If
 
@@ -319,7 +321,7 @@ Public Class srvFTPSend
                                             Me.dsFTP.Tables("Conf").Columns.Add("DeOntem")
                                             blnDeOntem = True
                                         Else
-                                            blnDeOntem = r("DeOntem")
+                                            blnDeOntem = IsDBNull(r("DeOntem")) OrElse r("DeOntem")
                                         End If
 
                                         If X = 200 Then
@@ -442,7 +444,7 @@ Public Class srvFTPSend
                                             Me.dsFTP.Tables("Conf").Columns.Add("DeOntem")
                                             blnDeOntem = True
                                         Else
-                                            blnDeOntem = r("DeOntem")
+                                            blnDeOntem = IsDBNull(r("DeOntem")) OrElse r("DeOntem")
                                         End If
 
                                         Dim FTPClientPort As Integer = 21
@@ -538,7 +540,7 @@ Public Class srvFTPSend
 
                                                 End If
 
-                                                If (item.ItemType = Starksoft.Net.Ftp.FtpItemType.File) And (item.Modified >= DataInicial) Or (item.Modified.ToString("yyyy-MM-dd") = "0001-01-01") Then
+                                                If (item.ItemType = Starksoft.Net.Ftp.FtpItemType.File) And ((item.Modified >= DataInicial) Or (item.Modified.ToString("yyyy-MM-dd") = "0001-01-01")) Then
 
                                                     Dim baixarArquivo As Integer = 0
 
@@ -639,7 +641,7 @@ Public Class srvFTPSend
 
                                                 VerificarArquivoDeStop()
 
-                                                If ((item.ItemType = Starksoft.Net.Ftp.FtpItemType.File) And (item.Modified >= DataInicial) Or (item.Modified.ToString("yyyy-MM-dd") = "0001-01-01")) Then
+                                                If ((item.ItemType = Starksoft.Net.Ftp.FtpItemType.File) And ((item.Modified >= DataInicial) Or (item.Modified.ToString("yyyy-MM-dd") = "0001-01-01"))) Then
 
                                                     Dim baixarArquivo As Integer = 0
 
@@ -748,7 +750,7 @@ Public Class srvFTPSend
                                             Me.dsFTP.Tables("Conf").Columns.Add("DeOntem")
                                             blnDeOntem = True
                                         Else
-                                            blnDeOntem = r("DeOntem")
+                                            blnDeOntem = IsDBNull(r("DeOntem")) OrElse r("DeOntem")
                                         End If
 
                                         Dim sFTPClientPort As Integer = 22
@@ -770,7 +772,7 @@ Public Class srvFTPSend
                                             If r("FingerPrint") <> "" Then
                                                 .SshHostKeyFingerprint = r("FingerPrint")
                                             Else
-                                                .GiveUpSecurityAndAcceptAnySshHostKey = True
+                                                .GiveUpSecurityAndAcceptAnySshHostKey = False
                                             End If
 
                                             .TimeoutInMilliseconds = intTimeoutConexao
@@ -875,7 +877,7 @@ Public Class srvFTPSend
                                         For Each item As Starksoft.Net.Ftp.FtpItem In stFtp.GetDirList(r("PastaRemota"))
                                             If (item.Modified >= DataInicial) Then
                                                 If r("FiltroDeTipos").ToString.IndexOf("*") >= 0 Then
-                                                    If item.Name.ToLower.StartsWith(Split(r("FiltroDeTipos"), "*")(0).ToLower) And item.Name.ToLower.EndsWith(Split(r("FiltroDeTipos"), "*")(1).ToLower) Then
+                                                    If item.Name.ToLower.StartsWith(Split(r("FiltroDeTipos"), "*")(0).ToLower) And item.Name.ToLower.EndsWith(Split(r("FiltroDeTipos"), "*")(1).ToLower) And Not item.Name.StartsWith("BAIXADO") Then
 
 
                                                         If (System.IO.File.Exists(Destino & item.Name)) Then System.IO.File.Delete(Destino & item.Name)
@@ -959,7 +961,7 @@ Public Class srvFTPSend
                                             If r("FingerPrint") <> "" Then
                                                 .SshHostKeyFingerprint = r("FingerPrint")
                                             Else
-                                                .GiveUpSecurityAndAcceptAnySshHostKey = True
+                                                .GiveUpSecurityAndAcceptAnySshHostKey = False
                                             End If
 
                                             .TimeoutInMilliseconds = intTimeoutConexao
@@ -994,7 +996,7 @@ Public Class srvFTPSend
 
                                                 If Not fileInfo.Name.StartsWith("BAIXADO") And Not fileInfo.IsDirectory And Not fileInfo.Name = "." And Not fileInfo.Name = ".." Then
 
-                                                    If r("FiltroDeTipos").ToString.IndexOf("*") >= 0 AndAlso fileInfo.Name.StartsWith(r("FiltroDeTipos").ToString.Split("*"c)(0)) Then
+                                                    If r("FiltroDeTipos").ToString.IndexOf("*") >= 0 AndAlso fileInfo.Name.StartsWith(r("FiltroDeTipos").ToString.Split("*"c)(0)) AndAlso fileInfo.Name.EndsWith(r("FiltroDeTipos").ToString.Split("*"c)(1)) Then
 
                                                         Dim strNomeTemporarioBaixado As String = "BAIXADO_" & Date.Now.ToString("yyyy-MM-dd_HHmmss") & "_" & fileInfo.Name
 
@@ -1079,6 +1081,8 @@ Public Class srvFTPSend
                                         Catch Ex As Exception
 
                                             CriarEventoDeLog(New Exception(r("DescricaoColeta").ToString & " | " & Arquivo & " | " & Ex.Message, Ex))
+                                        Finally
+                                            Fc.Close()
                                         End Try
 
                                     Next
@@ -1102,7 +1106,7 @@ Public Class srvFTPSend
                                             Me.dsFTP.Tables("Conf").Columns.Add("DeOntem")
                                             blnDeOntem = True
                                         Else
-                                            blnDeOntem = r("DeOntem")
+                                            blnDeOntem = IsDBNull(r("DeOntem")) OrElse r("DeOntem")
                                         End If
 
                                         Dim FTPClientPort As Integer = 21
@@ -1165,7 +1169,7 @@ Public Class srvFTPSend
                             GC.Collect()
 
                         Finally
-                            If stFtp.IsConnected Then stFtp.Close()
+                            If Not stFtp Is Nothing AndAlso stFtp.IsConnected Then stFtp.Close()
                         End Try
 
                     End If
@@ -1173,7 +1177,7 @@ Public Class srvFTPSend
             Next
 
         Catch Ex As Exception
-            If stFtp.IsConnected Then stFtp.Close()
+            If Not stFtp Is Nothing AndAlso stFtp.IsConnected Then stFtp.Close()
             CriarEventoDeLog(New Exception(Descricao & " |  | " & Ex.Message & Ex.StackTrace.ToString, Ex))
             If Ex.Message.Contains("System.OutOfMemoryException") Then System.Environment.Exit(1)
         Finally
@@ -1290,7 +1294,7 @@ Public Class srvFTPSend
                                                         objArquivoBin = New System.IO.FileInfo(strCaminhoProvisorio & fileInfo.Name)
                                                         Dim lenghromem As Long = objArquivoBin.Length
 
-                                                        If lenghordem > lenghromem Then
+                                                        If lenghromem > lenghordem Then
                                                             System.IO.File.Delete(destinoDeMomento & IIf(destinoDeMomento.EndsWith("\"), "", "\") & fileInfo.Name)
                                                             System.IO.File.Move(strCaminhoProvisorio & fileInfo.Name, destinoDeMomento & IIf(destinoDeMomento.EndsWith("\"), "", "\") & fileInfo.Name)
                                                         Else
@@ -1444,7 +1448,9 @@ Public Class srvFTPSend
         Dim Mensagemdedebug As String
 
         Try
-            Me.Enviararquivos()
+            SyncLock Me.dsFTP
+                Me.Enviararquivos()
+            End SyncLock
 
             Dim ProximaLeitura As Date = Date.Now.AddMonths(1)
             Dim DataHoraProximaExecucao As Date = Date.Now

@@ -27,6 +27,10 @@ Namespace FTPClient
             End Using
         End Sub
 
+        Public Sub Close()
+            If ftp IsNot Nothing Then ftp.Dispose()
+        End Sub
+
     End Class
 
 End Namespace

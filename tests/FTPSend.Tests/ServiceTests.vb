@@ -40,19 +40,50 @@ Public Class ServiceTests
     <Theory>
     <InlineData("TCPinConf.xml", "TCPinConf_bkp_tmp.xml", "TCPInconf_tentativa_")>
     <InlineData("FTPSendSync.xml", "FTPSendSync_bkp_tmp.xml", "FTPSendSync_tentativa_")>
+    <InlineData("FTPSendSync.xml", "FTPSendSync_bkp_tmp.xml", Nothing)>
     Public Sub UnreadableFileIsSavedAsTentativaAndRestoredFromBkpTmp(ByVal Nome As String, ByVal Bkp As String, ByVal Tentativa As String)
         Using S As New Servico({"ID=4"})
             S.Iniciar()
             S.Rodar()
             File.Copy(S.Arquivo(Nome), S.Arquivo(Bkp), True)
-            File.WriteAllText(S.Arquivo(Nome), "<NewDataSet><Conf>")
+            ' Without Tentativa the file is missing rather than unreadable.
+            If Tentativa Is Nothing Then File.Delete(S.Arquivo(Nome)) Else File.WriteAllText(S.Arquivo(Nome), "<NewDataSet><Conf>")
             S.Campo("dsFTP") = New DataSet
             S.Campo("dsSync") = New DataSet
             S.Iniciar()
-            Assert.Equal("<NewDataSet><Conf>", File.ReadAllText(Assert.Single(Directory.GetFiles(S.Pasta, Tentativa & "*"))))
+            If Tentativa IsNot Nothing Then Assert.Equal("<NewDataSet><Conf>", File.ReadAllText(Assert.Single(Directory.GetFiles(S.Pasta, Tentativa & "*"))))
             Assert.Equal(File.ReadAllText(S.Arquivo(Bkp)), File.ReadAllText(S.Arquivo(Nome)))
             Assert.Single(S.Conf.Select("ID = '4'"))
             Assert.NotEmpty(CType(S.Campo("dsSync"), DataSet).Tables("ArquivosCDR").Rows)
+        End Using
+    End Sub
+
+    ' Each run sends, though the column DeOntem that the first run adds holds no value.
+    <Fact>
+    Public Sub ConfWithoutDeOntemSendsOnEveryRun()
+        Using S As New Servico({"ID=1"})
+            Dim Ds As New DataSet
+            Ds.ReadXml(S.Arquivo("TCPinConf.xml"))
+            Ds.Tables("Conf").Columns.Remove("DeOntem")
+            Ds.WriteXml(S.Arquivo("TCPinConf.xml"))
+            Servico.Criar(Path.Combine(S.Destino, "a.txt"))
+            S.Iniciar()
+            S.Rodar()
+            Servico.Criar(Path.Combine(S.Destino, "b.txt"))
+            S.Conf.Rows(0)("UltimaExecucao") = "2000-01-01 00:00:00"
+            S.Rodar()
+            Assert.Equal({"a.txt", "b.txt"}, Servico.Arquivos(S.Remota))
+        End Using
+    End Sub
+
+    ' Before any FTP client exists, an APENAS ENVIO (LIMITADO) row whose Destino is missing stops no other row.
+    <Fact>
+    Public Sub LimitadoRowWithoutItsFolderLetsTheNextRowSend()
+        Using S As New Servico({"ID=1", "TipoColeta=APENAS ENVIO (LIMITADO)", "Destino=/nao-existe"}, {"ID=2"})
+            Servico.Criar(Path.Combine(S.Destino, "a.txt"))
+            S.Iniciar()
+            S.Rodar()
+            Assert.Equal({"a.txt"}, Servico.Arquivos(S.Remota))
         End Using
     End Sub
 

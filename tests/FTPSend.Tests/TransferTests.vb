@@ -67,15 +67,18 @@ Public Class TransferTests
 
     <Fact>
     Public Sub FtpRenamesOnTheServerWhileDownloading()
-        Using S As New Servico({"TipoColeta=FTP", "FiltroDeTipos=r*.txt"})
+        Using S As New Servico({"TipoColeta=FTP", "FiltroDeTipos=*.txt"})
             Servico.Criar(Path.Combine(S.Remota, "r1.txt"))
-            Servico.Criar(Path.Combine(S.Remota, "q1.txt"))
+            Servico.Criar(Path.Combine(S.Remota, "q1.csv"))
             S.Iniciar()
+            S.Rodar()
+            ' A second run leaves the BAIXADO_ file alone.
+            S.Conf.Rows(0)("UltimaExecucao") = "2000-01-01 00:00:00"
             S.Rodar()
             Assert.Equal({"r1.txt"}, Servico.Arquivos(S.Destino))
             Assert.Equal("r1.txt", File.ReadAllText(Path.Combine(S.Destino, "r1.txt")))
             Dim Remotos As String() = Servico.Arquivos(S.Remota)
-            Assert.Equal("q1.txt", Remotos(1))
+            Assert.Equal("q1.csv", Remotos(1))
             Assert.Matches("^BAIXADO_\d{4}-\d\d-\d\d_\d{6}_r1\.txt$", Remotos(0))
         End Using
     End Sub
@@ -86,16 +89,20 @@ Public Class TransferTests
             Servico.Criar(Path.Combine(S.RemotaSftp, "f1.txt"), TimeSpan.FromMinutes(10))
             Servico.Criar(Path.Combine(S.RemotaSftp, "sub", "f2.txt"), TimeSpan.FromMinutes(10))
             Servico.Criar(Path.Combine(S.RemotaSftp, "novo.txt"))
+            File.WriteAllText(Path.Combine(S.Destino, "f1.txt"), "f1") ' smaller than the server's: replaced
             S.Iniciar()
             S.Rodar()
             Assert.Equal({"f1.txt", Path.Combine("sub", "f2.txt")}, Servico.Arquivos(S.Destino))
+            Assert.Equal("f1.txt", File.ReadAllText(Path.Combine(S.Destino, "f1.txt")))
             Assert.Equal(2, CType(S.Campo("dsSync"), DataSet).Tables(0).Select("ID = '1'").Length)
         End Using
     End Sub
 
-    <Fact>
-    Public Sub SftpRefusesAHostKeyOtherThanFingerPrint()
-        Using S As New Servico({"TipoColeta=sFTP Sync", "DescricaoColeta=Chave errada", "FingerPrint=ssh-ed25519 255 SHA256:AAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAA"})
+    <Theory>
+    <InlineData("ssh-ed25519 255 SHA256:AAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAA")>
+    <InlineData("")>
+    Public Sub SftpRefusesAHostKeyOtherThanFingerPrint(ByVal FingerPrint As String)
+        Using S As New Servico({"TipoColeta=sFTP Sync", "DescricaoColeta=Chave errada", "FingerPrint=" & FingerPrint})
             Servico.Criar(Path.Combine(S.RemotaSftp, "f1.txt"), TimeSpan.FromMinutes(10))
             Dim Log As Long = Servico.TamanhoDoLog()
             S.Iniciar()
@@ -107,14 +114,15 @@ Public Class TransferTests
 
     <Fact>
     Public Sub SftpRenamesToBaixadoAndDownloads()
-        Using S As New Servico({"TipoColeta=sFTP", "FiltroDeTipos=p*", "FingerPrint="})
+        Using S As New Servico({"TipoColeta=sFTP", "FiltroDeTipos=p*.txt"})
             Servico.Criar(Path.Combine(S.RemotaSftp, "p1.txt"))
+            Servico.Criar(Path.Combine(S.RemotaSftp, "p2.csv"))
             Servico.Criar(Path.Combine(S.RemotaSftp, "q1.txt"))
             S.Iniciar()
             S.Rodar()
             Dim Baixado As String = Assert.Single(Servico.Arquivos(S.Destino))
             Assert.Matches("^BAIXADO_\d{4}-\d\d-\d\d_\d{6}_p1\.txt$", Baixado)
-            Assert.Equal({Baixado, "q1.txt"}, Servico.Arquivos(S.RemotaSftp))
+            Assert.Equal({Baixado, "p2.csv", "q1.txt"}, Servico.Arquivos(S.RemotaSftp))
         End Using
     End Sub
 
@@ -124,8 +132,12 @@ Public Class TransferTests
         Using S As New Servico({"TipoColeta=APENAS ENVIO", "IdentificacaoDeArquivo=" & Ident})
             Servico.Criar(Path.Combine(S.Destino, "e1.txt"))
             Servico.Criar(Path.Combine(S.Destino, "e2.csv"))
+            Dim Conexoes = Function() Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(
+                Function(c) c.RemoteEndPoint.Port = CInt(Servico.Env("FTP_PORT")) AndAlso c.State = Net.NetworkInformation.TcpState.Established)
+            Dim Abertas As Integer = Conexoes()
             S.Iniciar()
             S.Rodar()
+            Assert.True(Conexoes() <= Abertas, "the connection of each file sent is closed")
             Dim Enviado As String = Assert.Single(Directory.GetFiles(Servico.Env("FTP_DIR"), Ident & "*"))
             Assert.Matches("^" & Ident & "\d{8}_\d{6}\.txt$", Path.GetFileName(Enviado))
             Assert.Equal("e1.txt", File.ReadAllText(Enviado))
