@@ -16,7 +16,7 @@ Partial Public Class TCPin
             If System.Configuration.ConfigurationManager.AppSettings("PastaDeArquivosDeConfiguracao") IsNot Nothing Then
                 PastaDeArquivosDeConfiguracao = System.Configuration.ConfigurationManager.AppSettings("PastaDeArquivosDeConfiguracao")
                 If PastaDeArquivosDeConfiguracao.EndsWith("\") Then
-                    PastaDeArquivosDeConfiguracao = Left(PastaDeArquivosDeConfiguracao, PastaDeArquivosDeConfiguracao.Length)
+                    PastaDeArquivosDeConfiguracao = Left(PastaDeArquivosDeConfiguracao, PastaDeArquivosDeConfiguracao.Length - 1)
                 End If
             End If
             Try
@@ -91,6 +91,7 @@ Partial Public Class TCPin
                     System.IO.File.Copy(PastaDeArquivosDeConfiguracao + "\TCPInconf_bkp_tmp.xml", PastaDeArquivosDeConfiguracao + "\TCPinConf.xml", True)
                 End If
                 Try
+                    DsTCPIn.Clear()
                     DsTCPIn.ReadXml(PastaDeArquivosDeConfiguracao + "\TCPinConf.xml")
                 Catch ex2 As Exception
                     ' The log carries the message and stack trace of the first read error. The
@@ -103,6 +104,7 @@ Partial Public Class TCPin
             End Try
 
             Try
+                DsChaveUV.Clear()
                 DsChaveUV.ReadXml(PastaDeArquivosDeConfiguracao + "\TCPChaves.xml")
             Catch ex As Exception
                 CriarEventoDeLog(ex)
@@ -141,7 +143,7 @@ Partial Public Class TCPin
                                     srlPort.PortName = .Item("PortaSerial")
                                     srlPort.DataBits = .Item("BitsDeDados")
                                     ' BitsDeParada must be the text "1", "1.5" or "2". Anything
-                                    ' else maps to StopBits.None.
+                                    ' else maps to StopBits.One.
                                     Select Case .Item("BitsDeParada")
                                         Case "1"
                                             srlPort.StopBits = IO.Ports.StopBits.One
@@ -150,7 +152,7 @@ Partial Public Class TCPin
                                         Case "2"
                                             srlPort.StopBits = IO.Ports.StopBits.Two
                                         Case Else
-                                            srlPort.StopBits = IO.Ports.StopBits.None
+                                            srlPort.StopBits = IO.Ports.StopBits.One
                                     End Select
                                     ' Parity labels are matched exactly, including accents. An
                                     ' unmatched label leaves the SerialPort default.
@@ -194,7 +196,7 @@ Partial Public Class TCPin
                                         Case "2"
                                             srlPort2.StopBits = IO.Ports.StopBits.Two
                                         Case Else
-                                            srlPort2.StopBits = IO.Ports.StopBits.None
+                                            srlPort2.StopBits = IO.Ports.StopBits.One
                                     End Select
                                     Select Case .Item("Paridade")
                                         Case "Par"
@@ -230,7 +232,7 @@ Partial Public Class TCPin
                                         Case "2"
                                             srlPort3.StopBits = IO.Ports.StopBits.Two
                                         Case Else
-                                            srlPort3.StopBits = IO.Ports.StopBits.None
+                                            srlPort3.StopBits = IO.Ports.StopBits.One
                                     End Select
                                     Select Case .Item("Paridade")
                                         Case "Par"
@@ -266,7 +268,7 @@ Partial Public Class TCPin
                                         Case "2"
                                             srlPort4.StopBits = IO.Ports.StopBits.Two
                                         Case Else
-                                            srlPort4.StopBits = IO.Ports.StopBits.None
+                                            srlPort4.StopBits = IO.Ports.StopBits.One
                                     End Select
                                     Select Case .Item("Paridade")
                                         Case "Par"
@@ -433,9 +435,8 @@ Partial Public Class TCPin
     ''' <summary>
     ''' Writes one buffer to
     ''' Destino\&lt;IdentificacaoDeArquivo&gt;&lt;yyyyMMdd&gt;_&lt;HHmmss&gt;.txt, e.g. prefix "COL"
-    ''' at 09:05:03 gives COL&lt;yyyyMMdd&gt;_090503.txt. CreateText truncates an existing file, so
-    ''' two writes with the same prefix in the same second keep only the last one. Errors are
-    ''' logged, and the caller gets no signal.
+    ''' at 09:05:03 gives COL&lt;yyyyMMdd&gt;_090503.txt. A second write with the same prefix in the
+    ''' same second is appended to that file. Errors are logged, and the caller gets no signal.
     ''' </summary>
     Private Sub GravaArquivos(ByRef RID As DataRow, ByRef Buffer As String)
         Try
@@ -450,9 +451,9 @@ Partial Public Class TCPin
             ' boundary while the name is being built can get mixed parts.
             Destino += DateTime.Now.Year.ToString.PadLeft(2, "0") + DateTime.Now.Month.ToString.PadLeft(2, "0") + DateTime.Now.Day.ToString.PadLeft(2, "0") + "_" + DateTime.Now.Hour.ToString.PadLeft(2, "0") + DateTime.Now.Minute.ToString.PadLeft(2, "0") + DateTime.Now.Second.ToString.PadLeft(2, "0") + ".txt"
 
-            Dim ArqSaida As StreamWriter = System.IO.File.CreateText(Destino)
-            ArqSaida.Write(Buffer)
-            ArqSaida.Close()
+            Using ArqSaida As StreamWriter = System.IO.File.AppendText(Destino)
+                ArqSaida.Write(Buffer)
+            End Using
         Catch ex As Exception
             CriarEventoDeLog(ex)
         End Try

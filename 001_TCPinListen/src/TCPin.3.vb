@@ -25,6 +25,7 @@ Partial Public Class TCPin
 
         If Finalizar = True Then
             MyBase.Finalize()
+            Exit Sub
         End If
 
         ' The stop file works as a one-time request and is deleted first, so the next service
@@ -304,6 +305,8 @@ Partial Public Class TCPin
                             If IsDBNull(mrowChaveUV("MySqlChaveUV")) Then
                                 mrowChaveUV("MySqlChaveUV") = 0
                             End If
+                            ' A procedure's range ends at its own key, which therefore stays as it is.
+                            mvarSQL = mrowChaveUV("MySqlChaveUV")
                             If blnFullLog Then CriarEventoDeLog(New Exception(mdrwConfiguracao("DescricaoColeta") & " - " & mdrwConfiguracao("TipoColeta") & " última Leitura: " & mdrwConfiguracao("UltimaExecucao").ToString))
                             If blnFullLog Then CriarEventoDeLog(New Exception(vbTab & "IP: " & mMySqlIP & " Usuário: " & mMySqlUsuario & " Banco: " & mMySqlBanco))
 
@@ -350,7 +353,7 @@ Partial Public Class TCPin
                                 If strTMP.Length > 0 Then
 
                                     If File.Exists(strArquivoTMP) Then
-                                        File.AppendAllText(strArquivoTMP, strTMP.ToString)
+                                        File.AppendAllText(strArquivoTMP, strTMP.ToString, mEncoding)
                                     Else
                                         If Not Directory.Exists(mdrwConfiguracao("Destino")) Then
                                             Directory.CreateDirectory(mdrwConfiguracao("Destino"))
@@ -358,7 +361,7 @@ Partial Public Class TCPin
 
                                         Dim arquivo As StreamWriter
 
-                                        arquivo = File.CreateText(strArquivoTMP)
+                                        arquivo = New StreamWriter(strArquivoTMP, False, mEncoding)
                                         arquivo.Write(strTMP.ToString)
                                         arquivo.Close()
 
@@ -369,7 +372,7 @@ Partial Public Class TCPin
                                     If info.Length > CLng(mdrwConfiguracao("LinhasPorArquivo")) * 1000 Then
                                         If New String(strTMP.ToString.ToCharArray(strTMP.ToString.Length - 1, 1)) = vbCr Or New String(strTMP.ToString.ToCharArray(strTMP.ToString.Length - 1, 1)) = vbLf Or New String(strTMP.ToString.ToCharArray(strTMP.ToString.Length - 1, 1)) = vbFormFeed Then
 
-                                            File.AppendAllText(strArquivoTMP, vbNewLine)
+                                            File.AppendAllText(strArquivoTMP, vbNewLine, mEncoding)
 
                                             GravaArquivosBuffer(mdrwConfiguracao)
 
@@ -473,7 +476,7 @@ Partial Public Class TCPin
 
 
                 Catch ex As Exception
-
+                    CriarEventoDeLog(ex)
                 End Try
 
             End If

@@ -29,7 +29,7 @@ Partial Public Class TCPin
         Dim dtUV As New DataTable
         Dim intUltimoID As Long
 
-        If Finalizar = True Then MyBase.Finalize()
+        If Finalizar = True Then MyBase.Finalize() : Exit Sub
         Try
             ' The marker file is deleted before stopping, so the next start of the service is not
             ' stopped again at once.
@@ -57,9 +57,8 @@ Partial Public Class TCPin
                     'Cria no XML de Chaves caso não exista
                     'Verifica quais arquivos estão com intervalo a executar.
                     Dim enCodTCP As Encoding = EncodingColeta(drTcpIn.Item("Encoding"))
-                    ' Taking (0) needs an existing Chaves row for this ID. Without one, the index
-                    ' exception goes to the per-source Catch and the source is skipped for this
-                    ' tick.
+                    ' Taking (0) needs a Chaves row for this ID; a new source gets one here.
+                    If DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'").Length = 0 Then DsChaveUV.Tables("Chaves").Rows.Add(drTcpIn.Item("ID"), drTcpIn.Item("MySqlChaveUV"), drTcpIn.Item("UltimaExecucao"))
                     drUV = DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'")(0)
 
                     ' And binds tighter than Or. The source is due when a date exists and its
@@ -281,6 +280,7 @@ Partial Public Class TCPin
                     intID = drTcpIn.Item("ID")
                     strNomeMySql = drTcpIn.Item("DescricaoColeta")
                     Dim enCodTCP As Encoding = EncodingColeta(drTcpIn.Item("Encoding"))
+                    If DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'").Length = 0 Then DsChaveUV.Tables("Chaves").Rows.Add(drTcpIn.Item("ID"), drTcpIn.Item("MySqlChaveUV"), drTcpIn.Item("UltimaExecucao"))
                     drUV = DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'")(0)
                     If IntervaloExcedido(drTcpIn.Item("Intervalo"), drUV("UltimaExecucao")) = True Then
 

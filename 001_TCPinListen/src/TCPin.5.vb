@@ -114,11 +114,11 @@ Partial Public Class TCPin
                     Dim encodingSet As Encoding
                     Dim dest As String
                     dest = rowConf("Destino")
-                    ' Across all GET-HTTP rows this keeps the largest interval. The next tick is
+                    ' Across all GET-HTTP rows this keeps the smallest interval. The next tick is
                     ' scheduled from it.
                     If intervaloMinimo = 0 Then
                         intervaloMinimo = IntervaloEmMilisegundos(rowConf("Intervalo"))
-                    ElseIf intervaloMinimo < IntervaloEmMilisegundos(rowConf("Intervalo")) Then
+                    ElseIf intervaloMinimo > IntervaloEmMilisegundos(rowConf("Intervalo")) Then
                         intervaloMinimo = IntervaloEmMilisegundos(rowConf("Intervalo"))
                     End If
                     responseByt = web.DownloadData(rowConf("GET-HTTP"))
@@ -136,7 +136,7 @@ Partial Public Class TCPin
                         Case "ISO-8859-15" : textEncoding = WebUtils.GetEncodingFrom(web.ResponseHeaders, Encoding.GetEncoding(28605)) 'Single byte character encoding covering all Celtic languages, Western European languages and Finnish
                         Case Else : textEncoding = WebUtils.GetEncodingFrom(web.ResponseHeaders, Encoding.Default)
                     End Select
-                    responseTxt = ascEnc.GetString(responseByt)
+                    responseTxt = textEncoding.GetString(responseByt)
 
                     ' There is one .tmp file per row, named after IdentificacaoDeArquivo in the
                     ' Destino folder. Each tick appends to it until it is handed on.
@@ -144,11 +144,11 @@ Partial Public Class TCPin
                     dest += rowConf("IdentificacaoDeArquivo") & ".tmp"
                     ' Create or open the file
                     If File.Exists(dest) Then
-                        File.AppendAllText(dest, responseTxt, ascEnc)
+                        File.AppendAllText(dest, responseTxt, textEncoding)
                     Else
                         fileHandle = File.CreateText(dest)
                         fileHandle.Close()
-                        File.AppendAllText(dest, responseTxt, ascEnc)
+                        File.AppendAllText(dest, responseTxt, textEncoding)
                     End If
                     'Verifica o tamanho do arquivo e coloca em buffer para envio se for > LinhasPorArquivo * 1000
                     Dim fi As New FileInfo(dest)

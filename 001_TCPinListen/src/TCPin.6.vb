@@ -90,6 +90,7 @@ Partial Public Class TCPin
             SoapGardeVo = sSql2.ToString
 
         Catch ex As Exception
+            Throw ex
         End Try
 
     End Function

@@ -44,25 +44,25 @@ Public Class HttpWsdlTests
     Public Sub GetHttpRowsAppendTheirBodiesAndRequestSetHttp()
         Dim Marca As String = Guid.NewGuid().ToString("N")
         Using S As New Servico({"ID=1", "TipoColeta=GET-HTTP", "IdentificacaoDeArquivo=A", "GET-HTTP=" & Servir("a;1" & vbLf), "SET-HTTP=" & Servir("ok") & "?" & Marca},
-                               {"ID=2", "TipoColeta=GET-HTTP", "IdentificacaoDeArquivo=B", "GET-HTTP=" & Servir("b;2" & vbLf)})
+                               {"ID=2", "TipoColeta=GET-HTTP", "IdentificacaoDeArquivo=B", "Encoding=UTF8", "GET-HTTP=" & Servir("bç;2" & vbLf)})
             S.Iniciar()
             S.Disparar("tmrHTTP_Elapsed")
             S.Disparar("tmrHTTP_Elapsed")
             Assert.Equal("a;1" & vbLf & "a;1" & vbLf, File.ReadAllText(Tmp(S, "A")))
-            Assert.Equal("b;2" & vbLf & "b;2" & vbLf, File.ReadAllText(Tmp(S, "B")))
+            Assert.Equal("bç;2" & vbLf & "bç;2" & vbLf, File.ReadAllText(Tmp(S, "B")))
             Assert.Equal(2, File.ReadAllText(Environment.GetEnvironmentVariable("HTTP_LOG")).Split({"?" & Marca & " "}, StringSplitOptions.None).Length - 1)
             Assert.Empty(S.Saidas())
         End Using
     End Sub
 
     <Fact>
-    Public Sub NextTickComesAfterTheLargestIntervalo()
+    Public Sub NextTickComesAfterTheSmallestIntervalo()
         Using S As New Servico({"ID=1", "TipoColeta=GET-HTTP", "Intervalo=1 Minuto", "IdentificacaoDeArquivo=I", "GET-HTTP=" & Servir("")},
                                {"ID=2", "TipoColeta=GET-HTTP", "Intervalo=15 Minutos", "IdentificacaoDeArquivo=J", "GET-HTTP=" & Servir("")},
                                {"ID=3", "TipoColeta=GET-HTTP", "Intervalo=5 Minutos", "IdentificacaoDeArquivo=K", "GET-HTTP=" & Servir("")})
             S.Iniciar()
             S.Disparar("tmrHTTP_Elapsed")
-            Assert.Equal(900000.0, CType(S.Campo("tmrHTTP"), Timers.Timer).Interval)
+            Assert.Equal(60000.0, CType(S.Campo("tmrHTTP"), Timers.Timer).Interval)
             Assert.True(CType(S.Campo("tmrHTTP"), Timers.Timer).Enabled)
         End Using
     End Sub
@@ -70,13 +70,14 @@ Public Class HttpWsdlTests
     ''' <summary>
     ''' Past LinhasPorArquivo x 1000 bytes the .tmp is handed on only after a body that ends a line;
     ''' an empty body then throws, and the Catch hands it on too.
+    ''' ISO-8859-1 writes no byte order mark, so the sizes are the bodies'.
     ''' </summary>
     <Fact>
     Public Sub BufferPastLinhasPorArquivoIsHandedOnWhenTheBodyEndsALine()
         Dim Linha As String = New String("x"c, 599) & vbLf
-        Using S As New Servico({"ID=1", "TipoColeta=GET-HTTP", "LinhasPorArquivo=1", "IdentificacaoDeArquivo=L", "GET-HTTP=" & Servir(Linha)},
-                               {"ID=2", "TipoColeta=GET-HTTP", "LinhasPorArquivo=1", "IdentificacaoDeArquivo=M", "GET-HTTP=" & Servir(New String("y"c, 600))},
-                               {"ID=3", "TipoColeta=GET-HTTP", "LinhasPorArquivo=1", "IdentificacaoDeArquivo=N", "GET-HTTP=" & Servir("")})
+        Using S As New Servico({"ID=1", "TipoColeta=GET-HTTP", "LinhasPorArquivo=1", "Encoding=ISO-8859-1", "IdentificacaoDeArquivo=L", "GET-HTTP=" & Servir(Linha)},
+                               {"ID=2", "TipoColeta=GET-HTTP", "LinhasPorArquivo=1", "Encoding=ISO-8859-1", "IdentificacaoDeArquivo=M", "GET-HTTP=" & Servir(New String("y"c, 600))},
+                               {"ID=3", "TipoColeta=GET-HTTP", "LinhasPorArquivo=1", "Encoding=ISO-8859-1", "IdentificacaoDeArquivo=N", "GET-HTTP=" & Servir("")})
             File.WriteAllText(Tmp(S, "N"), New String("z"c, 1001))
             S.Iniciar()
             S.Disparar("tmrHTTP_Elapsed")
@@ -146,19 +147,38 @@ Public Class HttpWsdlTests
     End Sub
 
     <Fact>
-    Public Sub WsdlWithTheServiceStoppedWritesNothingAndGoesOn()
+    Public Sub WsdlWithTheServiceStoppedIsLoggedWritesNothingAndGoesOn()
         Chamadas({Date.Today.AddDays(-1).ToString("yyyy-MM-dd") & " 10:00:00", "1", "2", "3"})
         Using S As New Servico({"ID=1", "TipoColeta=WSDL", "IdentificacaoDeArquivo=W"})
             S.Iniciar()
+            Dim Log As Long = Servico.TamanhoDoLog()
             Try
                 Gardevo("http://127.0.0.1:" & PortaLivre() & "/WSUSCALL")
                 S.Disparar("tmrWSDL_Elapsed")
             Finally
                 Gardevo(Environment.GetEnvironmentVariable("GARDEVO_URL"))
             End Try
-            Assert.Equal(0, New FileInfo(Tmp(S, "W")).Length)
+            Assert.Contains("ConnectFailure", Servico.LogDesde(Log))
+            Assert.False(File.Exists(Tmp(S, "W")))
             Assert.Empty(S.Saidas())
             Assert.True(CType(S.Campo("tmrWSDL"), Timers.Timer).Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AgentLogoutSendsItsOwnSoapAction()
+        Dim Endereco As String = "http://127.0.0.1:" & PortaLivre() & "/WSUSCALL/"
+        Using Ouvinte As New Net.HttpListener
+            Ouvinte.Prefixes.Add(Endereco)
+            Ouvinte.Start()
+            Dim Pedido = Ouvinte.GetContextAsync()
+            Dim Chamada = Threading.Tasks.Task.Run(Sub() Call New TCPin_Listen.gardevo.WSUSCALL With {.Url = Endereco}.agentLogout("t", 7))
+            Dim Contexto As Net.HttpListenerContext = Pedido.Result
+            Dim Acao As String = Contexto.Request.Headers("SOAPAction")
+            Contexto.Response.StatusCode = 500
+            Contexto.Response.Close()
+            Assert.ThrowsAny(Of Exception)(Sub() Chamada.Wait())
+            Assert.Equal("""urn:WSUSCALL#agentLogout""", Acao)
         End Using
     End Sub
 End Class

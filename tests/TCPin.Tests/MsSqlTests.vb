@@ -64,6 +64,18 @@ Public Class MsSqlTests
         End Using
     End Sub
 
+    ''' <summary>Sources added after TCPChaves.xml was written have no key row there yet.</summary>
+    <Fact>
+    Public Sub NewSourcesWithoutAKeyRowAreCollected()
+        Using S As New Servico(Linha(1, "Microsoft SQL 2005/2008", Tabela(2), "TAB"), Linha(2, "Microsoft SQL Procedure", Procedimento(), "PRC"))
+            File.WriteAllText(S.Arquivo("TCPChaves.xml"), "<NewDataSet><Chaves><ID>9</ID><MySqlChaveUV>0</MySqlChaveUV><UltimaExecucao>2000-01-01 00:00:00</UltimaExecucao></Chaves></NewDataSet>")
+            S.Iniciar()
+            Passar(S)
+            Assert.Equal(Linhas(101, 102), File.ReadAllText(Saida(S, "TAB.tmp")))
+            Assert.True(File.Exists(Saida(S, "PRC.tmp")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub RefusedLoginIsLoggedWithNameAndIdTheBufferHandedOnAndTheOtherRowsRun()
         Using S As New Servico(Linha(1, "Microsoft SQL 2005/2008", Tabela(1), "REC").Concat({"DescricaoColeta=Recusado", "MySqlSenha=errada"}).ToArray(),

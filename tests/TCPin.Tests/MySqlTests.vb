@@ -63,17 +63,20 @@ Public Class MySqlTests
         End Using
     End Sub
 
+    ''' <summary>In the row's Encoding; a procedure's key stays its own beside a MYSQL row's.</summary>
     <Fact>
     Public Sub ProcedureRowsAreWrittenWithoutSemicolonsAndAnEmptyResultWritesNothing()
         Dim P As String = "p" & Guid.NewGuid().ToString("N"), V As String = "v" & Guid.NewGuid().ToString("N")
-        Executar("CREATE PROCEDURE " & P & "() SELECT 'a;b' AS x, 7 AS y UNION ALL SELECT 'c', NULL")
+        Executar("CREATE PROCEDURE " & P & "() SELECT 'a;ç' AS x, 7 AS y UNION ALL SELECT 'c', NULL")
         Executar("CREATE PROCEDURE " & V & "() SELECT 1 AS x FROM DUAL WHERE 1 = 0")
-        Using S As New Servico({"ID=1", "TipoColeta=MySQL Procedure", "MySqlTabela=" & P, "IdentificacaoDeArquivo=PRC"},
-                               {"ID=2", "TipoColeta=MySQL Procedure", "MySqlTabela=" & V, "IdentificacaoDeArquivo=VAZ"})
+        Using S As New Servico({"ID=1", "TipoColeta=MySQL Procedure", "MySqlTabela=" & P, "IdentificacaoDeArquivo=PRC", "Encoding=ISO-8859-1"},
+                               {"ID=2", "TipoColeta=MySQL Procedure", "MySqlTabela=" & V, "IdentificacaoDeArquivo=VAZ"},
+                               {"ID=3", "TipoColeta=MYSQL", "MySqlTabela=" & Tabela("alfa", "beta"), "MySqlCampos=id", "MySqlChave=id", "IdentificacaoDeArquivo=TAB"})
             S.Iniciar()
             Passar(S)
-            Assert.Equal("ab;7;" & vbCrLf & "c;;" & vbCrLf, File.ReadAllText(Path.Combine(S.Pasta, "saida", "PRC.tmp")))
+            Assert.Equal("aç;7;" & vbCrLf & "c;;" & vbCrLf, File.ReadAllText(Path.Combine(S.Pasta, "saida", "PRC.tmp"), Text.Encoding.GetEncoding(28591)))
             Assert.False(File.Exists(Path.Combine(S.Pasta, "saida", "VAZ.tmp")))
+            Assert.Equal("0", CType(S.Campo("DsChaveUV"), DataSet).Tables("Chaves").Select("ID = '1'")(0)("MySqlChaveUV").ToString())
         End Using
     End Sub
 

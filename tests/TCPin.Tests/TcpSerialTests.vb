@@ -50,6 +50,18 @@ Public Class TcpSerialTests
         Ocupada.Stop()
     End Sub
 
+    ''' <summary>Two rows with one prefix and Destino, written in the same second, share one file.</summary>
+    <Fact>
+    Public Sub RowsWithTheSameFileNameKeepBothBuffers()
+        Using S As New Servico({"ID=5", "IdentificacaoDeArquivo=E"}, {"ID=6", "IdentificacaoDeArquivo=E"})
+            S.Iniciar()
+            S.Campo("strBuffer5") = "cinco" & vbCrLf
+            S.Campo("strBuffer6") = "seis" & vbCrLf
+            S.Disparar("tmr1_Elapsed")
+            Assert.Equal("cinco" & vbCrLf & "seis" & vbCrLf, String.Concat(S.Saidas().OrderBy(Function(F) F).Select(AddressOf File.ReadAllText)))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SerialBytesLandInTheRowsFileOnTheTick()
         Using S As New Servico({"ID=0", "TipoColeta=SERIAL", "PortaSerial=" & Environment.GetEnvironmentVariable("SERIAL_APP"), "IdentificacaoDeArquivo=SER"},

@@ -381,7 +381,7 @@ Namespace gardevo
         ''' <summary>
         ''' Same two parameters as agentStatus, in the same order.
         ''' </summary>
-        <System.Web.Services.Protocols.SoapRpcMethodAttribute("urn:WSUSCALL#agentStatus", RequestNamespace:="urn:WSUSCALL", ResponseNamespace:="urn:WSUSCALL")>  _
+        <System.Web.Services.Protocols.SoapRpcMethodAttribute("urn:WSUSCALL#agentLogout", RequestNamespace:="urn:WSUSCALL", ResponseNamespace:="urn:WSUSCALL")>  _
         Public Function agentLogout(ByVal token As String, ByVal agente As Integer) As <System.Xml.Serialization.SoapElementAttribute("return")> String
             ' The operation name given to Invoke selects this method's message description, so it
             ' must stay "agentLogout".
