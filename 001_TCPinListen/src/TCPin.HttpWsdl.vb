@@ -92,9 +92,6 @@ Partial Public Class TCPin
     ''' </summary>
     Private Sub tmrHTTP_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles tmrHTTP.Elapsed
         Dim web As New Net.WebClient
-        Dim ascEnc As New ASCIIEncoding
-        Dim fileHandle As StreamWriter
-        Dim j As Integer = 0
         Dim intervaloMinimo As Long = 0
         Try
             tmrHTTP.Stop()
@@ -110,8 +107,6 @@ Partial Public Class TCPin
                     Dim responseTxt As String = ""
                     Dim responseByt As Object
                     Dim textEncoding As Encoding
-                    Dim responseBytSet As Object
-                    Dim encodingSet As Encoding
                     Dim dest As String
                     dest = rowConf("Destino")
                     ' Across all GET-HTTP rows this keeps the smallest interval. The next tick is
@@ -146,15 +141,13 @@ Partial Public Class TCPin
                     If File.Exists(dest) Then
                         File.AppendAllText(dest, responseTxt, textEncoding)
                     Else
-                        fileHandle = File.CreateText(dest)
-                        fileHandle.Close()
+                        File.CreateText(dest).Close()
                         File.AppendAllText(dest, responseTxt, textEncoding)
                     End If
                     'Verifica o tamanho do arquivo e coloca em buffer para envio se for > LinhasPorArquivo * 1000
-                    Dim fi As New FileInfo(dest)
                     ' The limit is in bytes of the file, not in lines. For example,
                     ' LinhasPorArquivo = 50 hands the file on once it exceeds 50,000 bytes.
-                    If fi.Length > (CLng(rowConf("LinhasPorArquivo")) * 1000) Then
+                    If New FileInfo(dest).Length > (CLng(rowConf("LinhasPorArquivo")) * 1000) Then
                         ' The file is handed on only when this response ends in CR, LF or form
                         ' feed. Otherwise it keeps growing past the limit until a response ends
                         ' that way. An empty response makes the index -1 and throws, and the Catch
@@ -167,7 +160,7 @@ Partial Public Class TCPin
                     ' A fresh client is used for the SET-HTTP call. That call is made only when
                     ' the column is not empty, and its response is never written to the file.
                     web = New Net.WebClient
-                    If rowConf("SET-HTTP") <> "" Then responseBytSet = web.DownloadData(rowConf("SET-HTTP")) : encodingSet = Encoding.Default : responseTxt = ascEnc.GetString(responseByt)
+                    If rowConf("SET-HTTP") <> "" Then web.DownloadData(rowConf("SET-HTTP"))
                 Catch ex As Exception
                     ' Any failure in a row hands its current file on and logs the error, then the
                     ' loop moves to the next row.
@@ -192,10 +185,6 @@ Partial Public Class TCPin
 #Region "tmrWSDL"
     Private Sub tmrWSDL_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles tmrWSDL.Elapsed
         Dim web As New Net.WebClient
-        Dim ascEnc As New ASCIIEncoding
-        Dim fileHandle As StreamWriter
-        Dim j As Integer = 0
-        Dim intervaloMinimo As Long = 0
         Try
 
             ' Unlike the HTTP handler, this timer is not stopped before the pass begins.
@@ -213,12 +202,12 @@ Partial Public Class TCPin
                         ' Here "Default" means ISO-8859-1, unlike the HTTP path, which uses
                         ' Encoding.Default.
                         Case "Default" : textEncoding = Encoding.GetEncoding(28591) 'Encoding.ISO-8859-1
-                        Case "ASCII" : textEncoding = Encoding.GetEncoding(20127)
+                        Case "ASCII" : textEncoding = Encoding.ASCII
                         Case "BigEndianUnicode" : textEncoding = WebUtils.GetEncodingFrom(web.ResponseHeaders, Encoding.BigEndianUnicode)
                         Case "Unicode" : textEncoding = WebUtils.GetEncodingFrom(web.ResponseHeaders, Encoding.Unicode)
-                        Case "UTF32" : textEncoding = Encoding.GetEncoding(12000)
-                        Case "UTF7" : textEncoding = Encoding.GetEncoding(65000)
-                        Case "UTF8" : textEncoding = Encoding.GetEncoding(65001)
+                        Case "UTF32" : textEncoding = Encoding.UTF32
+                        Case "UTF7" : textEncoding = Encoding.UTF7
+                        Case "UTF8" : textEncoding = Encoding.UTF8
                         Case "windows-1252 superset of ISO-8859-1" : textEncoding = WebUtils.GetEncodingFrom(web.ResponseHeaders, Encoding.GetEncoding(1252))
                         Case "ISO-8859-1" : textEncoding = Encoding.GetEncoding(28591) 'Single byte character encoding, Western European
                         Case "ISO-8859-3" : textEncoding = Encoding.GetEncoding(28593) 'Single byte character encoding, Italian and recently also Spanish
@@ -237,13 +226,11 @@ Partial Public Class TCPin
                         ' The SOAP response is written with the encoding chosen for this row.
                         File.AppendAllText(dest, responseTxt, textEncoding)
                     Else
-                        fileHandle = File.CreateText(dest)
-                        fileHandle.Close()
+                        File.CreateText(dest).Close()
                         File.AppendAllText(dest, responseTxt, textEncoding)
                     End If
                     'Verifica o tamanho do arquivo e coloca em buffer para envio se for > LinhasPorArquivo * 1000
-                    Dim fi As New FileInfo(dest)
-                    If fi.Length > (CLng(rowConf("LinhasPorArquivo")) * 1000) Then
+                    If New FileInfo(dest).Length > (CLng(rowConf("LinhasPorArquivo")) * 1000) Then
                         If New String(responseTxt.ToCharArray(responseTxt.Length - 1, 1)) = vbCr Or New String(responseTxt.ToCharArray(responseTxt.Length - 1, 1)) = vbLf Or New String(responseTxt.ToCharArray(responseTxt.Length - 1, 1)) = vbFormFeed Then
                             File.AppendAllText(dest, vbNewLine)
                             GravaArquivosBuffer(rowConf)

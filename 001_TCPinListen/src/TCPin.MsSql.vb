@@ -25,7 +25,7 @@ Partial Public Class TCPin
 
         Dim intID As Integer = 1
         Dim drUV As DataRow
-        Dim strNomeMySql As String = ""
+        Dim strNomeColeta As String = ""
         Dim dtUV As New DataTable
         Dim intUltimoID As Long
 
@@ -49,14 +49,13 @@ Partial Public Class TCPin
 
             End If
 
-            Dim drTCPInConf() As DataRow = DsTCPIn.Tables("Conf").Select("TipoColeta = 'Microsoft SQL 2005/2008'")
-            For Each drTcpIn As DataRow In drTCPInConf
+            For Each drTcpIn As DataRow In DsTCPIn.Tables("Conf").Select("TipoColeta = 'Microsoft SQL 2005/2008'")
                 Try
                     intID = drTcpIn.Item("ID")
-                    strNomeMySql = drTcpIn.Item("DescricaoColeta")
+                    strNomeColeta = drTcpIn.Item("DescricaoColeta")
                     'Cria no XML de Chaves caso não exista
                     'Verifica quais arquivos estão com intervalo a executar.
-                    Dim enCodTCP As Encoding = EncodingColeta(drTcpIn.Item("Encoding"))
+                    Dim enCodColeta As Encoding = EncodingColeta(drTcpIn.Item("Encoding"))
                     ' Taking (0) needs a Chaves row for this ID; a new source gets one here.
                     If DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'").Length = 0 Then DsChaveUV.Tables("Chaves").Rows.Add(drTcpIn.Item("ID"), drTcpIn.Item("MySqlChaveUV"), drTcpIn.Item("UltimaExecucao"))
                     drUV = DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'")(0)
@@ -153,7 +152,6 @@ Partial Public Class TCPin
                                                                         " última Leitura: " & drTcpIn.Item("UltimaExecucao").ToString & _
                                                                         " Campo:" & drTcpIn.Item("MySqlChave") & " Chave: " & _
                                                                         drUV.Item("MySqlChaveUV")))
-                                    dtUV = New DataTable
                                     sbArquivoLinha = New StringBuilder
                                     dtUV = RetornaTabelaMSSql(drTcpIn.Item("MySqlTabela"), drTcpIn.Item("MySqlCampos"), drTcpIn.Item("MySqlChave"), drUV.Item("MySqlChaveUV") + 1, intUltimoID, 100000)
 
@@ -184,9 +182,7 @@ Partial Public Class TCPin
                                                 strFiltrar = drTcpIn.Item("FiltrarArquivosColuna").ToString & " = '" & strFiltro & "'"
                                             End If
 
-                                            Dim drArquivoAlarme() As DataRow = dtUV.Select(strFiltrar)
-
-                                            For Each drUv2 As DataRow In drArquivoAlarme
+                                            For Each drUv2 As DataRow In dtUV.Select(strFiltrar)
                                                 For Each dtcUv As DataColumn In dtUV.Columns
                                                     sbArquivoLinha.Append(IIf(IsDBNull(drUv2.Item(dtcUv.ColumnName)), ";", drUv2.Item(dtcUv.ColumnName) & ";"))
                                                 Next
@@ -205,13 +201,11 @@ Partial Public Class TCPin
                                     strArquivoDestino = strArquivoDestino + (drTcpIn.Item("IdentificacaoDeArquivo") & ".tmp")
 
                                     If File.Exists(strArquivoDestino) = True Then
-                                        File.AppendAllText(strArquivoDestino, sbArquivoLinha.ToString, enCodTCP)
+                                        File.AppendAllText(strArquivoDestino, sbArquivoLinha.ToString, enCodColeta)
                                     Else
-                                        Dim txtArquivoSaida As StreamWriter = File.CreateText(strArquivoDestino)
-                                        txtArquivoSaida.Close()
-                                        File.AppendAllText(strArquivoDestino, sbArquivoLinha.ToString, enCodTCP)
+                                        File.CreateText(strArquivoDestino).Close()
+                                        File.AppendAllText(strArquivoDestino, sbArquivoLinha.ToString, enCodColeta)
                                     End If
-                                    Dim fiArquivo As New FileInfo(strArquivoDestino)
 
                                     ' A non-numeric value is overwritten with 1 in the config row,
                                     ' which makes the limit 1000 bytes.
@@ -224,7 +218,7 @@ Partial Public Class TCPin
                                     ' The limit compares the file's size in bytes with
                                     ' LinhasPorArquivo × 1000. With 50, the buffer is passed on
                                     ' once the file exceeds 50000 bytes.
-                                    If fiArquivo.Length > CLng(drTcpIn.Item("LinhasPorArquivo")) * 1000 Then
+                                    If New FileInfo(strArquivoDestino).Length > CLng(drTcpIn.Item("LinhasPorArquivo")) * 1000 Then
                                         ' Every written row ends in CRLF, so the last character is
                                         ' LF whenever the batch has rows. An empty batch, for
                                         ' example when every row is filtered out, makes
@@ -234,7 +228,7 @@ Partial Public Class TCPin
                                         New String(sbArquivoLinha.ToString.ToCharArray(sbArquivoLinha.ToString.Length - 1, 1)) = vbLf Or _
                                         New String(sbArquivoLinha.ToString.ToCharArray(sbArquivoLinha.ToString.Length - 1, 1)) = vbFormFeed Then
                                             ' Gravar o Buffer como Arquivo de acordo com o layout RPA-001
-                                            File.AppendAllText(strArquivoDestino, vbCrLf, enCodTCP)
+                                            File.AppendAllText(strArquivoDestino, vbCrLf, enCodColeta)
 
                                             GravaArquivosBuffer(drTcpIn)
                                         End If
@@ -252,7 +246,7 @@ Partial Public Class TCPin
                                 ' A failure still passes the current buffer on and is logged with
                                 ' the source name and ID.
                                 GravaArquivosBuffer(drTcpIn)
-                                CriarEventoDeLog(New Exception(strNomeMySql & " (" & intID.ToString & ") " & ex.Message, ex))
+                                CriarEventoDeLog(New Exception(strNomeColeta & " (" & intID.ToString & ") " & ex.Message, ex))
                             End Try
                         End If
                     End If
@@ -264,7 +258,7 @@ Partial Public Class TCPin
                     End If
 
                 Catch ex As Exception
-                    CriarEventoDeLog(New Exception(strNomeMySql & " (" & intID.ToString & ") " & ex.Message, ex))
+                    CriarEventoDeLog(New Exception(strNomeColeta & " (" & intID.ToString & ") " & ex.Message, ex))
                     GravaArquivosBuffer(drTcpIn)
                 Finally
                     GC.Collect()
@@ -274,12 +268,11 @@ Partial Public Class TCPin
 
 
             'Stored Procedure MSSql
-            Dim drTcpInProcMSSql() As DataRow = DsTCPIn.Tables("Conf").Select("TipoColeta = 'Microsoft SQL Procedure'")
-            For Each drTcpIn As DataRow In drTcpInProcMSSql
+            For Each drTcpIn As DataRow In DsTCPIn.Tables("Conf").Select("TipoColeta = 'Microsoft SQL Procedure'")
                 Try
                     intID = drTcpIn.Item("ID")
-                    strNomeMySql = drTcpIn.Item("DescricaoColeta")
-                    Dim enCodTCP As Encoding = EncodingColeta(drTcpIn.Item("Encoding"))
+                    strNomeColeta = drTcpIn.Item("DescricaoColeta")
+                    Dim enCodColeta As Encoding = EncodingColeta(drTcpIn.Item("Encoding"))
                     If DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'").Length = 0 Then DsChaveUV.Tables("Chaves").Rows.Add(drTcpIn.Item("ID"), drTcpIn.Item("MySqlChaveUV"), drTcpIn.Item("UltimaExecucao"))
                     drUV = DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'")(0)
                     If IntervaloExcedido(drTcpIn.Item("Intervalo"), drUV("UltimaExecucao")) = True Then
@@ -315,11 +308,6 @@ Partial Public Class TCPin
 
                         Try
                             Dim sbArquivoLinha As New StringBuilder
-                            Dim intContador As Int16 = 1
-
-
-                            dtUV = New DataTable
-                            sbArquivoLinha = New StringBuilder
 
                             ' MySqlChaveUV is never updated for procedure sources, so every run
                             ' passes the same lower bound.
@@ -339,13 +327,11 @@ Partial Public Class TCPin
                             strArquivoDestino = strArquivoDestino + (drTcpIn.Item("IdentificacaoDeArquivo") & ".tmp")
 
                             If File.Exists(strArquivoDestino) = True Then
-                                File.AppendAllText(strArquivoDestino, sbArquivoLinha.ToString, enCodTCP)
+                                File.AppendAllText(strArquivoDestino, sbArquivoLinha.ToString, enCodColeta)
                             Else
-                                Dim txtArquivoSaida As StreamWriter = File.CreateText(strArquivoDestino)
-                                txtArquivoSaida.Close()
-                                File.AppendAllText(strArquivoDestino, sbArquivoLinha.ToString, enCodTCP)
+                                File.CreateText(strArquivoDestino).Close()
+                                File.AppendAllText(strArquivoDestino, sbArquivoLinha.ToString, enCodColeta)
                             End If
-                            Dim fiArquivo As New FileInfo(strArquivoDestino)
 
                             If Not IsDBNull(drTcpIn.Item("LinhasPorArquivo")) Then
                                 If Not (IsNumeric(drTcpIn.Item("LinhasPorArquivo"))) Then
@@ -356,12 +342,12 @@ Partial Public Class TCPin
                             ' This uses the same byte limit and line-break test as the table path.
                             ' An empty result throws at ToCharArray, and the Catch passes the
                             ' buffer on.
-                            If fiArquivo.Length > CLng(drTcpIn.Item("LinhasPorArquivo")) * 1000 Then
+                            If New FileInfo(strArquivoDestino).Length > CLng(drTcpIn.Item("LinhasPorArquivo")) * 1000 Then
                                 If New String(sbArquivoLinha.ToString.ToCharArray(sbArquivoLinha.ToString.Length - 1, 1)) = vbCr Or _
                                 New String(sbArquivoLinha.ToString.ToCharArray(sbArquivoLinha.ToString.Length - 1, 1)) = vbLf Or _
                                 New String(sbArquivoLinha.ToString.ToCharArray(sbArquivoLinha.ToString.Length - 1, 1)) = vbFormFeed Then
                                     ' Gravar o Buffer como Arquivo de acordo com o layout RPA-001
-                                    File.AppendAllText(strArquivoDestino, vbCrLf, enCodTCP)
+                                    File.AppendAllText(strArquivoDestino, vbCrLf, enCodColeta)
                                     GravaArquivosBuffer(drTcpIn)
 
 
@@ -370,7 +356,7 @@ Partial Public Class TCPin
 
                         Catch ex As Exception
                             GravaArquivosBuffer(drTcpIn)
-                            CriarEventoDeLog(New Exception(strNomeMySql & " (" & intID.ToString & ") " & ex.Message, ex))
+                            CriarEventoDeLog(New Exception(strNomeColeta & " (" & intID.ToString & ") " & ex.Message, ex))
                         End Try
                     End If
                     If drTcpIn.Item("Intervalo") = "Horário" Then
@@ -378,7 +364,7 @@ Partial Public Class TCPin
                     End If
 
                 Catch ex As Exception
-                    CriarEventoDeLog(New Exception(strNomeMySql & " (" & intID.ToString & ") " & ex.Message, ex))
+                    CriarEventoDeLog(New Exception(strNomeColeta & " (" & intID.ToString & ") " & ex.Message, ex))
                     GravaArquivosBuffer(drTcpIn)
                 Finally
                     GC.Collect()
@@ -391,8 +377,7 @@ Partial Public Class TCPin
             ' The next wake-up is the earliest ProximoHorario over all SQL sources of both kinds.
             ' Each source needs a Chaves row; otherwise the outer Catch runs and the interval
             ' keeps its previous value.
-            Dim drTCPInHorario() As DataRow = DsTCPIn.Tables("Conf").Select("TipoColeta = 'Microsoft SQL 2005/2008' Or TipoColeta = 'Microsoft SQL Procedure'")
-            For Each drTcpIn As DataRow In drTCPInHorario
+            For Each drTcpIn As DataRow In DsTCPIn.Tables("Conf").Select("TipoColeta = 'Microsoft SQL 2005/2008' Or TipoColeta = 'Microsoft SQL Procedure'")
                 drUV = DsChaveUV.Tables("Chaves").Select("ID = '" & drTcpIn.Item("ID") & "'")(0)
                 ' An unassigned DateTime equals Nothing (DateTime.MinValue), so the first source
                 ' sets the starting value.
@@ -412,7 +397,7 @@ Partial Public Class TCPin
             End If
         Catch ex As Exception
             GravaArquivosBuffer(DsTCPIn.Tables("Conf").Rows(intInstanciaMSSql))
-            CriarEventoDeLog(New Exception(strNomeMySql & " (" & intID.ToString & ") " & ex.Message, ex))
+            CriarEventoDeLog(New Exception(strNomeColeta & " (" & intID.ToString & ") " & ex.Message, ex))
         Finally
             If DsChaveUV.HasChanges Then
                 Try
@@ -438,7 +423,7 @@ Partial Public Class TCPin
                         DsChaveUV.WriteXml(PastaDeArquivosDeConfiguracao & "\TCPChaves.xml")
                     End SyncLock
                 Catch ex As Exception
-                    CriarEventoDeLog(New Exception(strNomeMySql & " (" & intID.ToString & ") " & ex.Message, ex))
+                    CriarEventoDeLog(New Exception(strNomeColeta & " (" & intID.ToString & ") " & ex.Message, ex))
 
                 End Try
             End If

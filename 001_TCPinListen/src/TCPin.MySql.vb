@@ -40,7 +40,7 @@ Partial Public Class TCPin
 
         Try
             Dim mProximoHorario As New Date
-            Dim mvarSQL As Long
+            Dim mUltimaChave As Long
             Dim mdrwLeitura As DataRow
             Dim mEncoding As System.Text.Encoding
 
@@ -100,12 +100,12 @@ Partial Public Class TCPin
                             If blnFullLog Then CriarEventoDeLog(New Exception(vbTab & vbTab & "Ultima Chave: " & mrowChaveUV("MySqlChaveUV").ToString))
                             If blnFullLog Then CriarEventoDeLog(New Exception(vbTab & vbTab & "Intervalo : " & mdrwConfiguracao("Intervalo") & " Ultima Execução: " & mdrwConfiguracao("UltimaExecucao")))
 
-                            mvarSQL = RetornaMax(mdrwConfiguracao("MySqlTabela"), mdrwConfiguracao("MySqlChave"))
+                            mUltimaChave = RetornaMax(mdrwConfiguracao("MySqlTabela"), mdrwConfiguracao("MySqlChave"))
 
                             ' Nothing is read unless RetornaMax returns a value above the stored
                             ' key. On an unchanged table no file is touched and the key stays the
                             ' same.
-                            If mvarSQL > mrowChaveUV("MySqlChaveUV") Then
+                            If mUltimaChave > mrowChaveUV("MySqlChaveUV") Then
                                 Try
 
                                     Dim strArquivoTMPColeta As String = ""
@@ -116,8 +116,8 @@ Partial Public Class TCPin
 
                                     ' The range starts one past the stored key and ends at the
                                     ' value from RetornaMax. For example, a stored key of 100 and
-                                    ' mvarSQL of 250 passes 101 and 250.
-                                    mdtbLeitura = RetornaTabela(mdrwConfiguracao("MySqlCampos"), mdrwConfiguracao("MySqlTabela"), mdrwConfiguracao("MySqlChave"), mrowChaveUV("MySqlChaveUV") + 1, mvarSQL)
+                                    ' mUltimaChave of 250 passes 101 and 250.
+                                    mdtbLeitura = RetornaTabela(mdrwConfiguracao("MySqlCampos"), mdrwConfiguracao("MySqlTabela"), mdrwConfiguracao("MySqlChave"), mrowChaveUV("MySqlChaveUV") + 1, mUltimaChave)
 
 
                                     If mdrwConfiguracao("FiltrarArquivos") = False Then
@@ -196,21 +196,15 @@ Partial Public Class TCPin
                                             Directory.CreateDirectory(mdrwConfiguracao("Destino"))
                                         End If
 
-                                        Dim arquivo As StreamWriter
-
-                                        arquivo = File.CreateText(strArquivoTMPColeta)
-                                        arquivo.Close()
+                                        File.CreateText(strArquivoTMPColeta).Close()
                                         File.AppendAllText(strArquivoTMPColeta, strTMP.ToString, mEncoding)
 
                                     End If
 
-                                    Dim info As FileInfo = New FileInfo(strArquivoTMPColeta)
-
-
                                     ' The threshold is checked against the file size in bytes, not
                                     ' against a line count. For example, LinhasPorArquivo = 50
                                     ' hands the file on once it is larger than 50,000 bytes.
-                                    If info.Length > CLng(mdrwConfiguracao("LinhasPorArquivo")) * 1000 Then
+                                    If New FileInfo(strArquivoTMPColeta).Length > CLng(mdrwConfiguracao("LinhasPorArquivo")) * 1000 Then
                                         ' The file is handed on only when this batch ends in CR,
                                         ' LF or form feed. A non-empty batch always ends in
                                         ' vbNewLine.
@@ -229,7 +223,7 @@ Partial Public Class TCPin
                                     ' The key advances only after the batch is written. If any
                                     ' earlier step throws, the stored key stays the same and the
                                     ' same range is read again on the next due run.
-                                    mrowChaveUV("MySqlChaveUV") = mvarSQL
+                                    mrowChaveUV("MySqlChaveUV") = mUltimaChave
 
                                 Catch ex As Exception
                                     ' Even when the read fails, GravaArquivosBuffer is called for
@@ -306,7 +300,7 @@ Partial Public Class TCPin
                                 mrowChaveUV("MySqlChaveUV") = 0
                             End If
                             ' A procedure's range ends at its own key, which therefore stays as it is.
-                            mvarSQL = mrowChaveUV("MySqlChaveUV")
+                            mUltimaChave = mrowChaveUV("MySqlChaveUV")
                             If blnFullLog Then CriarEventoDeLog(New Exception(mdrwConfiguracao("DescricaoColeta") & " - " & mdrwConfiguracao("TipoColeta") & " última Leitura: " & mdrwConfiguracao("UltimaExecucao").ToString))
                             If blnFullLog Then CriarEventoDeLog(New Exception(vbTab & "IP: " & mMySqlIP & " Usuário: " & mMySqlUsuario & " Banco: " & mMySqlBanco))
 
@@ -321,9 +315,7 @@ Partial Public Class TCPin
 
                                 If blnFullLog Then CriarEventoDeLog(New Exception("Iniciando coleta " & mdrwConfiguracao("DescricaoColeta") & " - " & mdrwConfiguracao("TipoColeta") & " última Leitura: " & mdrwConfiguracao("UltimaExecucao").ToString))
 
-                                mdtbLeitura = New DataTable
-
-                                mdtbLeitura = RetornaProcedureMySql(mdrwConfiguracao("MySqlTabela"), mdrwConfiguracao("MySqlCampos"), mdrwConfiguracao("MySqlChave"), mrowChaveUV("MySqlChaveUV") + 1, mvarSQL)
+                                mdtbLeitura = RetornaProcedureMySql(mdrwConfiguracao("MySqlTabela"), mdrwConfiguracao("MySqlCampos"), mdrwConfiguracao("MySqlChave"), mrowChaveUV("MySqlChaveUV") + 1, mUltimaChave)
 
 
                                 For Each mrow As DataRow In mdtbLeitura.Rows
@@ -367,9 +359,7 @@ Partial Public Class TCPin
 
                                     End If
 
-                                    Dim info As FileInfo = New FileInfo(strArquivoTMP)
-
-                                    If info.Length > CLng(mdrwConfiguracao("LinhasPorArquivo")) * 1000 Then
+                                    If New FileInfo(strArquivoTMP).Length > CLng(mdrwConfiguracao("LinhasPorArquivo")) * 1000 Then
                                         If New String(strTMP.ToString.ToCharArray(strTMP.ToString.Length - 1, 1)) = vbCr Or New String(strTMP.ToString.ToCharArray(strTMP.ToString.Length - 1, 1)) = vbLf Or New String(strTMP.ToString.ToCharArray(strTMP.ToString.Length - 1, 1)) = vbFormFeed Then
 
                                             File.AppendAllText(strArquivoTMP, vbNewLine, mEncoding)
@@ -380,7 +370,7 @@ Partial Public Class TCPin
                                     End If
                                 End If
 
-                                mrowChaveUV("MySqlChaveUV") = mvarSQL
+                                mrowChaveUV("MySqlChaveUV") = mUltimaChave
 
                             Catch ex As Exception
                                 GravaArquivosBuffer(mdrwConfiguracao)
@@ -441,8 +431,7 @@ Partial Public Class TCPin
             End If
 
         Catch ex As Exception
-            Dim mEventFinal As New Exception(TabelaLeitura & " - " & ex.Message)
-            CriarEventoDeLog(mEventFinal)
+            CriarEventoDeLog(New Exception(TabelaLeitura & " - " & ex.Message))
         Finally
             ' The keys file is written only when something in DsChaveUV changed during this pass.
             If DsChaveUV.HasChanges Then

@@ -28,14 +28,9 @@ Partial Public Class TCPin
         Try
             Dim response
             Dim num_campos As Integer
-            Dim jsonConv As JsonConvert
-            Dim newChild2 As Xml.XmlNode
 
             Dim wsCall As New gardevo.WSUSCALL
             response = wsCall.cdrSearch(Token, DataIni, DataFin, "", "", "")
-
-            ' Create Xml Document   
-            Dim xmlDoc As New XmlDocument
 
             ' The JSON text is the String that cdrSearch returns.
             Dim m_jsonresponse As JObject = JObject.Parse(response)
@@ -47,8 +42,7 @@ Partial Public Class TCPin
 
             Dim dt = ds1.Tables(0)
 
-            Dim campos_frm = New List(Of String)
-            Dim sSql2 As New System.Text.StringBuilder
+            Dim sbResultado As New System.Text.StringBuilder
             Dim str_campos As String = ""
 
             ' Each column name is followed by ";", so the header and every data line end with a
@@ -61,7 +55,7 @@ Partial Public Class TCPin
             Dim num_linhas As Integer = ds1.Tables(0).Rows.Count
             num_campos = ds1.Tables(0).Columns.Count
 
-            sSql2.AppendLine(str_campos)
+            sbResultado.AppendLine(str_campos)
 
 
             For linha As Integer = 0 To num_linhas - 1
@@ -85,9 +79,9 @@ Partial Public Class TCPin
 
                 Next
 
-                sSql2.AppendLine(tmplinha)
+                sbResultado.AppendLine(tmplinha)
             Next
-            SoapGardeVo = sSql2.ToString
+            SoapGardeVo = sbResultado.ToString
 
         Catch ex As Exception
             Throw ex

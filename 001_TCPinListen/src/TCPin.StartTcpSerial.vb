@@ -35,14 +35,14 @@ Partial Public Class TCPin
                     DsChaveUV.Tables("Chaves").Columns.Add("MySqlChaveUV")
                     DsChaveUV.Tables("Chaves").Columns.Add("UltimaExecucao")
                     Dim RArq As DataRow
-                    Dim RTCPCHaves As DataRow
-                    For Each RTCPCHaves In DsTCPIn.Tables("Conf").Rows
+                    Dim RConf As DataRow
+                    For Each RConf In DsTCPIn.Tables("Conf").Rows
                         RArq = DsChaveUV.Tables("Chaves").NewRow()
-                        RArq.Item("ID") = RTCPCHaves.Item("ID")
-                        RArq.Item("MySqlChaveUV") = RTCPCHaves.Item("MySqlChaveUV")
+                        RArq.Item("ID") = RConf.Item("ID")
+                        RArq.Item("MySqlChaveUV") = RConf.Item("MySqlChaveUV")
                         ' Dates are stored in one fixed 19-character form whatever culture CDate
                         ' used to parse the source value.
-                        RArq.Item("UltimaExecucao") = CDate(RTCPCHaves.Item("UltimaExecucao")).ToString("yyyy-MM-dd HH:mm:ss")
+                        RArq.Item("UltimaExecucao") = CDate(RConf.Item("UltimaExecucao")).ToString("yyyy-MM-dd HH:mm:ss")
                         DsChaveUV.Tables("Chaves").Rows.Add(RArq)
                     Next
 
@@ -300,23 +300,22 @@ Partial Public Class TCPin
                         ' The listener is chosen by the row's ID column, not by its position.
                         ' Porta is the TCP port number.
                         Listen(DsTCPIn.Tables("Conf").Rows(ic).Item("ID"), DsTCPIn.Tables("Conf").Rows(ic).Item("Porta"))
-                        If Not tmr1.Enabled Then
+                        If Not tmrTCP.Enabled Then
                             ' This is a one-shot 60 s timer, shared by all TCP/IP rows and armed
                             ' only once.
-                            tmr1.AutoReset = False
-                            tmr1.Interval = 60000
-                            tmr1.Enabled = True
+                            tmrTCP.AutoReset = False
+                            tmrTCP.Interval = 60000
+                            tmrTCP.Enabled = True
                         End If
                     ElseIf (DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MYSQL" Or DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MYSQL PROCEDURE") Then
-                        Dim _INT As Long = 6000
                         ' Only the first MySQL row creates the timer and is recorded in
                         ' intInstanciaMySql. Later MySQL rows change nothing here. The first run
                         ' is after 6 s, one-shot.
                         If tmrMySQl Is Nothing Then
-                            tmrMySQl = New System.Timers.Timer(_INT)
+                            tmrMySQl = New System.Timers.Timer(6000)
                             intInstanciaMySql = ic
                             tmrMySQl.AutoReset = False
-                            tmrMySQl.Interval = _INT
+                            tmrMySQl.Interval = 6000
                             If Not tmrMySQl.Enabled Then tmrMySQl.Enabled = True
                         End If
                     ElseIf (DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MICROSOFT SQL 2005/2008" Or DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MICROSOFT SQL PROCEDURE") Then
@@ -324,8 +323,7 @@ Partial Public Class TCPin
                         ' position of the last such row, while the timer is created only once.
                         intInstanciaMSSql = ic
                         If tmrMsSql Is Nothing Then
-                            Dim _INT As Long = 6000
-                            tmrMsSql = New System.Timers.Timer(_INT)
+                            tmrMsSql = New System.Timers.Timer(6000)
                             tmrMsSql.AutoReset = False
                             If Not tmrMsSql.Enabled Then tmrMsSql.Enabled = True
                             ' The handler is attached here because this timer object is created at
@@ -505,7 +503,7 @@ Partial Public Class TCPin
 
 #Region "Eventos dos sockets e das portas seriais"
 
-    ' Data from each listener is kept in its buffer (IDs 0 and 1 share CS1) until tmr1 writes it.
+    ' Data from each listener is kept in its buffer (IDs 0 and 1 share CS1) until tmrTCP writes it.
     Private Sub CS1_onDataArrival(ByVal requestID As Integer, ByVal bytesData() As Byte, ByVal totalBytes As Integer) Handles CS1.onDataArrival
         SyncLock Me : strBuffer1 += Encoding.GetEncoding(28591).GetString(bytesData, 0, totalBytes) : End SyncLock
     End Sub
@@ -544,7 +542,7 @@ Partial Public Class TCPin
     ''' Writes each TCP/IP row's buffer, when it holds data, and empties it; then arms the one-shot
     ''' timer again.
     ''' </summary>
-    Private Sub tmr1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmr1.Elapsed
+    Private Sub tmrTCP_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrTCP.Elapsed
         Try
             If File.Exists(PastaDeArquivosDeConfiguracao & "\LANSARA-Coleta-TCP-OFF") Then File.Delete(PastaDeArquivosDeConfiguracao & "\LANSARA-Coleta-TCP-OFF") : Me.Stop() : Exit Sub
             For Each RID As DataRow In DsTCPIn.Tables("Conf").Select("TipoColeta = 'TCP/IP'")
@@ -568,7 +566,7 @@ Partial Public Class TCPin
         Catch ex As Exception
             CriarEventoDeLog(ex)
         Finally
-            tmr1.Enabled = True
+            tmrTCP.Enabled = True
         End Try
     End Sub
 

@@ -50,7 +50,7 @@ Partial Public Class TCPin
     Dim intInstanciaMSSql, intInstanciaMySql, intInstanciaMySql2 As Short
     Dim DsTCPIn As New DataSet
     Dim DsChaveUV As New DataSet
-    Private WithEvents tmr1 As New System.Timers.Timer
+    Private WithEvents tmrTCP As New System.Timers.Timer
     Private WithEvents tmrSerial As New System.Timers.Timer
     ''' <summary>
     ''' These timers and tmrWSDL are declared without New, so they stay Nothing until assigned. Any

@@ -117,8 +117,8 @@ Public Class ServiceTests
                 If Buffer.GetValue(Tcpin) IsNot Nothing Then Exit For
                 Threading.Thread.Sleep(100)
             Next
-            Tipo.GetMethod("tmr1_Elapsed", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Tcpin, {Nothing, Nothing})
-            CType(Tipo.GetField("_tmr1", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Tcpin), Timers.Timer).Dispose()
+            Tipo.GetMethod("tmrTCP_Elapsed", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Tcpin, {Nothing, Nothing})
+            CType(Tipo.GetField("_tmrTCP", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Tcpin), Timers.Timer).Dispose()
 
             S.Iniciar()
             S.Rodar()

@@ -77,7 +77,7 @@ Public Class StartTests
 
     ''' <summary>A config of TCP/IP or serial rows alone has only these ticks: each sees the stop file first.</summary>
     <Theory>
-    <InlineData("tmr1_Elapsed", "TCP/IP")>
+    <InlineData("tmrTCP_Elapsed", "TCP/IP")>
     <InlineData("tmrSerial_Elapsed", "SERIAL")>
     Public Sub TcpAndSerialTicksDeleteTheStopFileAndWriteNothing(ByVal Handler As String, ByVal Tipo As String)
         Using S As New Servico({"ID=0", "TipoColeta=" & Tipo})

@@ -36,15 +36,15 @@ Public Class TcpSerialTests
             Next
             Esperar(Function() S.Campo("strBuffer4") IsNot Nothing AndAlso CStr(S.Campo("strBuffer4")).EndsWith(vbLf))
             Esperar(Function() S.Campo("strBuffer3") IsNot Nothing AndAlso CStr(S.Campo("strBuffer3")).EndsWith(vbLf))
-            S.Disparar("tmr1_Elapsed")
+            S.Disparar("tmrTCP_Elapsed")
             Dim C As String = Assert.Single(S.Saidas(), Function(F) Path.GetFileName(F).StartsWith("C"))
             Dim D As String = Assert.Single(S.Saidas(), Function(F) Path.GetFileName(F).StartsWith("D"))
             Assert.Matches("^C\d{8}_\d{6}\.txt$", Path.GetFileName(C))
             Assert.Equal("linha 1" & vbCrLf & "linha 2" & vbCrLf, File.ReadAllText(C))
             Assert.Equal("outra;linha" & vbLf, File.ReadAllText(D))
-            Assert.True(CType(S.Campo("tmr1"), Timers.Timer).Enabled)
+            Assert.True(CType(S.Campo("tmrTCP"), Timers.Timer).Enabled)
 
-            S.Disparar("tmr1_Elapsed")
+            S.Disparar("tmrTCP_Elapsed")
             Assert.Equal(2, S.Saidas().Length)
         End Using
         Ocupada.Stop()
@@ -57,7 +57,7 @@ Public Class TcpSerialTests
             S.Iniciar()
             S.Campo("strBuffer5") = "cinco" & vbCrLf
             S.Campo("strBuffer6") = "seis" & vbCrLf
-            S.Disparar("tmr1_Elapsed")
+            S.Disparar("tmrTCP_Elapsed")
             Assert.Equal("cinco" & vbCrLf & "seis" & vbCrLf, String.Concat(S.Saidas().OrderBy(Function(F) F).Select(AddressOf File.ReadAllText)))
         End Using
     End Sub
