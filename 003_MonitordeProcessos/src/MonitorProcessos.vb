@@ -112,7 +112,7 @@ Public Class MonitorProcessos
             tmrTick.Start()
 
         Catch ex As Exception
-            EventLog.WriteEntry("Monitor de Processos", ex.Message & " Stack: " & ex.StackTrace.ToString)
+            EventLog.WriteEntry("Monitor de Processos", ex.Message & " Stack: " & ex.StackTrace)
         End Try
     End Sub
     Private Sub ListarServicos(ByVal Servidor As String)
@@ -139,7 +139,7 @@ Public Class MonitorProcessos
                 End If
             Next
         Catch ex As Exception
-            EventLog.WriteEntry("Monitor de Processos", ex.Message & " Stack: " & ex.StackTrace.ToString)
+            EventLog.WriteEntry("Monitor de Processos", ex.Message & " Stack: " & ex.StackTrace)
         End Try
     End Sub
     Protected Overrides Sub OnStop()
@@ -166,21 +166,20 @@ Public Class MonitorProcessos
                         Controller.MachineName = dr.Item("Computador")
                         Controller.ServiceName = dr.Item("NomeServico")
 
-                        Dim status As String = Controller.Status.ToString()
                         ' Only Stopped triggers a start. Paused or pending states are left alone,
                         ' and Start returns without waiting for Running.
                         If Controller.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
                             Controller.Start()
                         End If
                     Catch ex As Exception
-                        EventLog.WriteEntry("Monitor de Processos", dr.Item("Computador").ToString & " - " & ex.Message & vbCrLf & ex.StackTrace.ToString)
+                        EventLog.WriteEntry("Monitor de Processos", dr.Item("Computador").ToString & " - " & ex.Message & vbCrLf & ex.StackTrace)
                     End Try
                 Next
 
             End If
 
         Catch ex As Exception
-            EventLog.WriteEntry("Monitor de Processos", ex.Message & vbCrLf & ex.StackTrace.ToString)
+            EventLog.WriteEntry("Monitor de Processos", ex.Message & vbCrLf & ex.StackTrace)
         Finally
             ' The timer restarts even after a failure, so monitoring always continues.
             tmrTick.Start()

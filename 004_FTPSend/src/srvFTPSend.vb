@@ -51,8 +51,8 @@ Public Class srvFTPSend
     Dim dsFTP As New DataSet
     Dim dsSync As New DataSet
 
-    Dim Tmr1 As System.Timers.Timer
-    Dim TmrSleepStop1 As System.Timers.Timer
+    Dim TmrEnvio As System.Timers.Timer
+    Dim TmrSleepStop As System.Timers.Timer
 
 
     Dim blnFullLog As Boolean = False
@@ -166,15 +166,15 @@ Public Class srvFTPSend
 
             End If
 
-            Me.TmrSleepStop1 = New System.Timers.Timer(30000)
-            Me.TmrSleepStop1.AutoReset = False
-            Me.TmrSleepStop1.Enabled = True
-            AddHandler Me.TmrSleepStop1.Elapsed, AddressOf TmrSleepStop1_Elapsed
+            Me.TmrSleepStop = New System.Timers.Timer(30000)
+            Me.TmrSleepStop.AutoReset = False
+            Me.TmrSleepStop.Enabled = True
+            AddHandler Me.TmrSleepStop.Elapsed, AddressOf TmrSleepStop_Elapsed
 
-            Me.Tmr1 = New Timers.Timer(10000)
-            AddHandler Me.Tmr1.Elapsed, AddressOf Tmr1_Elapsed
-            Me.Tmr1.AutoReset = False
-            Me.Tmr1.Enabled = True
+            Me.TmrEnvio = New Timers.Timer(10000)
+            AddHandler Me.TmrEnvio.Elapsed, AddressOf TmrEnvio_Elapsed
+            Me.TmrEnvio.AutoReset = False
+            Me.TmrEnvio.Enabled = True
 
 
         Catch ex As Exception
@@ -314,7 +314,7 @@ Public Class srvFTPSend
                                     Try
 
                                         'Abertura do FTP Corrente
-                                        Dim X As Short = 0
+                                        Dim intArquivosEnviados As Short = 0
                                         Dim blnDeOntem As Boolean
 
                                         If Not Me.dsFTP.Tables("Conf").Columns.Contains("DeOntem") Then
@@ -324,10 +324,10 @@ Public Class srvFTPSend
                                             blnDeOntem = IsDBNull(r("DeOntem")) OrElse r("DeOntem")
                                         End If
 
-                                        If X = 200 Then
+                                        If intArquivosEnviados = 200 Then
                                             Exit For
                                         Else
-                                            X = X + 1
+                                            intArquivosEnviados = intArquivosEnviados + 1
                                         End If
 
                                         Dim FTPClientPort As Integer = 21
@@ -384,7 +384,6 @@ Public Class srvFTPSend
 
                                                         If Not r("Destino").ToString.Trim.EndsWith("\") Then r("Destino") = r("Destino").ToString.Trim + "\"
                                                         Dim PastaCorrente As String = r("Destino")
-                                                        Dim objArquivo As New System.IO.FileInfo(Arquivo)
 
                                                         Try
                                                             Dim Caminho As String = (PastaCorrente & Arquivo)
@@ -579,11 +578,7 @@ Public Class srvFTPSend
                                                                         End If
 
                                                                         If stFtp.FileTransferType = Starksoft.Net.Ftp.TransferType.Binary Then
-                                                                            Dim info As New IO.FileInfo(Destino & item.Name)
-
-                                                                            If item.Size = info.Length Then
-                                                                                Dim objArquivoBin As New System.IO.FileInfo(r("Destino") & item.Name)
-
+                                                                            If item.Size = New IO.FileInfo(Destino & item.Name).Length Then
                                                                                 If System.IO.File.Exists(sub_destino & item.Name) Then System.IO.File.Delete(sub_destino & item.Name)
                                                                                 System.IO.File.Move(Destino & item.Name, sub_destino & item.Name)
 
@@ -600,8 +595,6 @@ Public Class srvFTPSend
                                                                             End If
 
                                                                         Else
-
-                                                                            Dim objArquivoBin As New System.IO.FileInfo(r("Destino") & item.Name)
 
                                                                             If System.IO.File.Exists(sub_destino & item.Name) Then System.IO.File.Delete(sub_destino & item.Name)
                                                                             System.IO.File.Move(Destino & item.Name, sub_destino & item.Name)
@@ -662,11 +655,11 @@ Public Class srvFTPSend
 
                                                                         If Not stFtp.IsConnected Then stFtp.Reopen()
 
-                                                                        Dim DescriptorPreConf As System.IO.FileInfo = New System.IO.FileInfo(r("Destino") & item.Name)
+                                                                        Dim ArquivoLocal As System.IO.FileInfo = New System.IO.FileInfo(r("Destino") & item.Name)
 
                                                                         If Not System.IO.File.Exists(r("Destino") & item.Name) Then
                                                                             stFtp.GetFile(item.FullPath, (Destino & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
-                                                                        ElseIf System.IO.File.Exists(r("Destino") & item.Name) And item.Size > DescriptorPreConf.Length Then
+                                                                        ElseIf System.IO.File.Exists(r("Destino") & item.Name) And item.Size > ArquivoLocal.Length Then
                                                                             stFtp.GetFile(item.FullPath, (Destino & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
                                                                         Else
                                                                             stFtp.GetFile(item.FullPath, (Destino & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
@@ -678,9 +671,7 @@ Public Class srvFTPSend
 
                                                                         If stFtp.FileTransferType = Starksoft.Net.Ftp.TransferType.Binary Then
 
-                                                                            Dim info As New IO.FileInfo(Destino & item.Name)
-
-                                                                            If item.Size = info.Length Then
+                                                                            If item.Size = New IO.FileInfo(Destino & item.Name).Length Then
                                                                                 If System.IO.File.Exists(r("Destino") & item.Name) Then System.IO.File.Delete(r("Destino") & item.Name)
                                                                                 System.IO.File.Move(Destino & item.Name, r("Destino") & item.Name)
 
@@ -694,7 +685,6 @@ Public Class srvFTPSend
                                                                                 System.IO.File.Delete(Destino & item.Name)
                                                                             End If
                                                                         Else
-                                                                            DescriptorPreConf = New System.IO.FileInfo(r("Destino") & item.Name)
                                                                             If System.IO.File.Exists(r("Destino") & item.Name) Then System.IO.File.Delete(r("Destino") & item.Name)
                                                                             System.IO.File.Move(Destino & item.Name, r("Destino") & item.Name)
 
@@ -895,10 +885,7 @@ Public Class srvFTPSend
 
                                                         If (blnFullLog) Then CriarEventoDeLog(New Exception("Baixado Arquivo " & item.Name & " - " & r("DescricaoColeta") & " - " & r("TipoColeta") & " última Leitura: " & r("UltimaExecucao").ToString))
 
-                                                        Dim info As New IO.FileInfo(Destino & strNomeTemporarioBaixando)
-
-
-                                                        If item.Size = info.Length Then
+                                                        If item.Size = New IO.FileInfo(Destino & strNomeTemporarioBaixando).Length Then
 
                                                             'Nomear como baixado
                                                             stFtp.Rename(strNomeTemporarioBaixando, strNomeTemporarioBaixado)
@@ -934,7 +921,7 @@ Public Class srvFTPSend
 
                         Descricao = r("DescricaoColeta").ToString
 
-                        Dim Vincular As String = r("PastaRemota")
+                        Dim PastaRemota As String = r("PastaRemota")
 
                         If Directory.Exists(r("Destino")) Then
                             If Not IsDBNull(r("FTPServer")) Then
@@ -1000,10 +987,10 @@ Public Class srvFTPSend
 
                                                         Dim strNomeTemporarioBaixado As String = "BAIXADO_" & Date.Now.ToString("yyyy-MM-dd_HHmmss") & "_" & fileInfo.Name
 
-                                                        session.MoveFile(Vincular & "/" & fileInfo.Name, Vincular & "/" & strNomeTemporarioBaixado)
+                                                        session.MoveFile(PastaRemota & "/" & fileInfo.Name, PastaRemota & "/" & strNomeTemporarioBaixado)
 
                                                         Dim transfer As WinSCP.TransferOperationResult
-                                                        transfer = session.GetFiles(Vincular & "/" & strNomeTemporarioBaixado, Destino & strNomeTemporarioBaixado, False, transferOptions)
+                                                        transfer = session.GetFiles(PastaRemota & "/" & strNomeTemporarioBaixado, Destino & strNomeTemporarioBaixado, False, transferOptions)
                                                         transfer.Check()
 
                                                         Dim caminhoDestino As String = r("Destino").ToString
@@ -1099,7 +1086,7 @@ Public Class srvFTPSend
                             If Directory.Exists(r("Destino")) Then
                                 If Not IsDBNull(r("FTPServer")) Then
                                     If r("FTPServer") <> "" Then
-                                        Dim x As Short = 0
+                                        Dim intArquivosEnviados As Short = 0
                                         Dim blnDeOntem As Boolean
 
                                         If Not Me.dsFTP.Tables("Conf").Columns.Contains("DeOntem") Then
@@ -1153,9 +1140,9 @@ Public Class srvFTPSend
                                         stFtp.MaxUploadSpeed = IIf(IsDBNull(r("Bandwidth")), "700", r("Bandwidth"))
 
                                         If r("Recursivo") = False Then
-                                            EnviarParaFTP(r("Destino"), r, x, blnDeOntem, blnFalha, False)
+                                            EnviarParaFTP(r("Destino"), r, intArquivosEnviados, blnDeOntem, blnFalha, False)
                                         Else
-                                            EnviarParaFTP(r("Destino"), r, x, blnDeOntem, blnFalha, True)
+                                            EnviarParaFTP(r("Destino"), r, intArquivosEnviados, blnDeOntem, blnFalha, True)
                                             stFtp.Close()
                                         End If
 
@@ -1164,7 +1151,7 @@ Public Class srvFTPSend
                             End If
 
                         Catch ex As Exception
-                            CriarEventoDeLog(New Exception(Descricao & " |  | " & ex.Message & ex.StackTrace.ToString, ex))
+                            CriarEventoDeLog(New Exception(Descricao & " |  | " & ex.Message & ex.StackTrace, ex))
                             stFtp.Dispose()
                             GC.Collect()
 
@@ -1178,7 +1165,7 @@ Public Class srvFTPSend
 
         Catch Ex As Exception
             If Not stFtp Is Nothing AndAlso stFtp.IsConnected Then stFtp.Close()
-            CriarEventoDeLog(New Exception(Descricao & " |  | " & Ex.Message & Ex.StackTrace.ToString, Ex))
+            CriarEventoDeLog(New Exception(Descricao & " |  | " & Ex.Message & Ex.StackTrace, Ex))
             If Ex.Message.Contains("System.OutOfMemoryException") Then System.Environment.Exit(1)
         Finally
 
@@ -1289,12 +1276,12 @@ Public Class srvFTPSend
                                                     If System.IO.File.Exists(destinoDeMomento & IIf(destinoDeMomento.EndsWith("\"), "", "\") & fileInfo.Name) Then
 
                                                         Dim objArquivoBin As New System.IO.FileInfo(destinoDeMomento & IIf(destinoDeMomento.EndsWith("\"), "", "\") & fileInfo.Name)
-                                                        Dim lenghordem As Long = objArquivoBin.Length
+                                                        Dim TamanhoNoDestino As Long = objArquivoBin.Length
 
                                                         objArquivoBin = New System.IO.FileInfo(strCaminhoProvisorio & fileInfo.Name)
-                                                        Dim lenghromem As Long = objArquivoBin.Length
+                                                        Dim TamanhoBaixado As Long = objArquivoBin.Length
 
-                                                        If lenghromem > lenghordem Then
+                                                        If TamanhoBaixado > TamanhoNoDestino Then
                                                             System.IO.File.Delete(destinoDeMomento & IIf(destinoDeMomento.EndsWith("\"), "", "\") & fileInfo.Name)
                                                             System.IO.File.Move(strCaminhoProvisorio & fileInfo.Name, destinoDeMomento & IIf(destinoDeMomento.EndsWith("\"), "", "\") & fileInfo.Name)
                                                         Else
@@ -1346,7 +1333,7 @@ Public Class srvFTPSend
 
     Private Sub EnviarParaFTP(ByVal Pasta As String, _
     ByVal r As DataRow, _
-    ByVal intTranferFiles As Integer, _
+    ByVal intArquivosEnviados As Integer, _
     ByVal blnDeOntem As Boolean, _
     ByVal blnFalha As Boolean, _
     ByVal Recursivo As Boolean _
@@ -1355,17 +1342,17 @@ Public Class srvFTPSend
             If Recursivo = True Then
                 For Each Diretorio As String In System.IO.Directory.GetDirectories(Pasta)
                     If Not Diretorio.EndsWith("bkp") Then
-                        EnviarParaFTP(Diretorio, r, intTranferFiles, blnDeOntem, blnFalha, Recursivo)
+                        EnviarParaFTP(Diretorio, r, intArquivosEnviados, blnDeOntem, blnFalha, Recursivo)
                     End If
                 Next
             End If
 
             For Each Arquivo As String In System.IO.Directory.GetFiles(Pasta, r("FiltroDeTipos"), SearchOption.TopDirectoryOnly)
                 Try
-                    If intTranferFiles = 200 Then Exit For
+                    If intArquivosEnviados = 200 Then Exit For
                     Dim PastaCorrente As String = r("Destino")
                     Dim Caminho As String = PastaCorrente & Arquivo
-                    intTranferFiles = intTranferFiles + 1
+                    intArquivosEnviados = intArquivosEnviados + 1
                     If Not FileInUse(Arquivo) Then
                         Try
                             Dim objArquivo As System.IO.FileInfo = New System.IO.FileInfo(Arquivo)
@@ -1443,7 +1430,7 @@ Public Class srvFTPSend
 
     End Sub
 
-    Private Sub Tmr1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+    Private Sub TmrEnvio_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
 
         Dim Mensagemdedebug As String
 
@@ -1467,39 +1454,39 @@ Public Class srvFTPSend
             Next
 
             If Math.Abs(DateDiff(DateInterval.Second, DateTime.Now, ProximaLeitura)) * 1000 > 600000 Then
-                Me.TmrSleepStop1.AutoReset = False
-                Me.TmrSleepStop1.Enabled = True
+                Me.TmrSleepStop.AutoReset = False
+                Me.TmrSleepStop.Enabled = True
                 If blnFullLog Then CriarEventoDeLog(New Exception("Parando por 10 Minutos"))
-                Me.Tmr1 = New Timers.Timer(600000)
-                AddHandler Me.Tmr1.Elapsed, AddressOf Tmr1_Elapsed
-                Me.Tmr1.AutoReset = False
-                Me.TmrSleepStop1.Enabled = False
+                Me.TmrEnvio = New Timers.Timer(600000)
+                AddHandler Me.TmrEnvio.Elapsed, AddressOf TmrEnvio_Elapsed
+                Me.TmrEnvio.AutoReset = False
+                Me.TmrSleepStop.Enabled = False
 
             ElseIf Math.Abs(DateDiff(DateInterval.Second, DateTime.Now, ProximaLeitura)) * 1000 > 0 And Math.Abs(DateDiff(DateInterval.Second, DateTime.Now, ProximaLeitura)) * 1000 < 600000 Then
-                Me.TmrSleepStop1.AutoReset = False
-                Me.TmrSleepStop1.Enabled = True
+                Me.TmrSleepStop.AutoReset = False
+                Me.TmrSleepStop.Enabled = True
                 If blnFullLog Then CriarEventoDeLog(New Exception("Parando por " & DateDiff(DateInterval.Minute, DateTime.Now, ProximaLeitura) & " Minutos"))
-                Me.Tmr1 = New Timers.Timer(Math.Abs(DateDiff(DateInterval.Second, DateTime.Now, ProximaLeitura)) * 1000)
-                AddHandler Me.Tmr1.Elapsed, AddressOf Tmr1_Elapsed
-                Me.Tmr1.AutoReset = False
-                Me.TmrSleepStop1.Enabled = False
+                Me.TmrEnvio = New Timers.Timer(Math.Abs(DateDiff(DateInterval.Second, DateTime.Now, ProximaLeitura)) * 1000)
+                AddHandler Me.TmrEnvio.Elapsed, AddressOf TmrEnvio_Elapsed
+                Me.TmrEnvio.AutoReset = False
+                Me.TmrSleepStop.Enabled = False
             Else
                 If blnFullLog Then CriarEventoDeLog(New Exception("Parando por 3 segundos - Outra condição - Próxim Intervalo Seria: " & (Math.Abs(DateDiff(DateInterval.Second, DateTime.Now, ProximaLeitura)) * 1000).ToString))
-                Me.Tmr1 = New Timers.Timer(3000)
-                AddHandler Me.Tmr1.Elapsed, AddressOf Tmr1_Elapsed
-                Me.Tmr1.AutoReset = False
-                Me.TmrSleepStop1.Enabled = False
+                Me.TmrEnvio = New Timers.Timer(3000)
+                AddHandler Me.TmrEnvio.Elapsed, AddressOf TmrEnvio_Elapsed
+                Me.TmrEnvio.AutoReset = False
+                Me.TmrSleepStop.Enabled = False
             End If
 
             If blnFullLog Then CriarEventoDeLog(New Exception(Mensagemdedebug))
 
         Catch ex As Exception
-            CriarEventoDeLog(New Exception("Tick | " & ex.Message & " | " & ex.StackTrace.ToString, ex))
+            CriarEventoDeLog(New Exception("Tick | " & ex.Message & " | " & ex.StackTrace, ex))
         Finally
             SyncLock dsSync
                 Me.dsSync.WriteXml(PastaDeArquivosDeConfiguracao & "\FTPSendSync.xml")
             End SyncLock
-            Me.Tmr1.Enabled = True
+            Me.TmrEnvio.Enabled = True
         End Try
 
     End Sub
@@ -1686,13 +1673,13 @@ Public Class srvFTPSend
 
     End Function
 
-    Private Sub TmrSleepStop1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+    Private Sub TmrSleepStop_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
 
         Try
             VerificarArquivoDeStop()
         Catch ex As Exception
         Finally
-            Me.TmrSleepStop1.Enabled = True
+            Me.TmrSleepStop.Enabled = True
         End Try
 
     End Sub

@@ -94,7 +94,7 @@ Public Class ServiceTests
         Using S As New Servico({"TipoColeta=FTP", "Intervalo=" & Intervalo, "Destino=/nao-existe"})
             S.Iniciar()
             S.Rodar()
-            Assert.InRange(CType(S.Campo("Tmr1"), Timers.Timer).Interval, (Segundos - 2) * 1000, Segundos * 1000)
+            Assert.InRange(CType(S.Campo("TmrEnvio"), Timers.Timer).Interval, (Segundos - 2) * 1000, Segundos * 1000)
         End Using
     End Sub
 

@@ -104,14 +104,14 @@ Public Class Servico
         PararTimers()
     End Sub
 
-    ''' <summary>One run of Tmr1, as the timer would: every due row, then the next run is set.</summary>
+    ''' <summary>One run of TmrEnvio, as the timer would: every due row, then the next run is set.</summary>
     Public Sub Rodar()
-        Chamar("Tmr1_Elapsed", Nothing, Nothing)
+        Chamar("TmrEnvio_Elapsed", Nothing, Nothing)
         PararTimers()
     End Sub
 
     Private Sub PararTimers()
-        For Each Nome In {"Tmr1", "TmrSleepStop1"}
+        For Each Nome In {"TmrEnvio", "TmrSleepStop"}
             If Campo(Nome) IsNot Nothing Then CType(Campo(Nome), Timers.Timer).Enabled = False
         Next
     End Sub

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>One test per kind of row (TipoColeta), each run through Enviararquivos by Tmr1.</summary>
+''' <summary>One test per kind of row (TipoColeta), each run through Enviararquivos by TmrEnvio.</summary>
 Public Class TransferTests
     <Fact>
     Public Sub OtherRowsUploadFinishedFilesAndMoveThemToBkp()
