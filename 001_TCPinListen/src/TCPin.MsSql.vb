@@ -21,7 +21,7 @@ Partial Public Class TCPin
     ''' schedules the next tick from the earliest planned run and saves the keys file when it
     ''' changed.
     ''' </summary>
-    Private Sub tmrMsSQl_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs)
+    Private Sub tmrMsSql_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs)
 
         Dim intID As Integer = 1
         Dim drUV As DataRow

@@ -19,7 +19,7 @@ Partial Public Class TCPin
     ''' rows to each configuration's .tmp file. It then saves the keys and run times to
     ''' TCPChaves.xml and sets the timer for the earliest next run.
     ''' </summary>
-    Private Sub tmrMySQl_Elapsed(sender As System.Object, e As System.Timers.ElapsedEventArgs) Handles tmrMySQl.Elapsed
+    Private Sub tmrMySql_Elapsed(sender As System.Object, e As System.Timers.ElapsedEventArgs) Handles tmrMySql.Elapsed
         Dim TabelaLeitura As String = ""
         Dim mdtbLeitura As New DataTable
 
@@ -425,9 +425,9 @@ Partial Public Class TCPin
             ' example, 90 s gives 90000. A time already reached, or no configuration at all,
             ' retries after 3000 ms.
             If DateDiff(DateInterval.Second, Date.Now, mProximoHorario) > 0 Then   ' Se proximo horario for inferior ao intervalo do timer muda o timer
-                tmrMySQl.Interval = DateDiff(DateInterval.Second, Date.Now, mProximoHorario) * 1000
+                tmrMySql.Interval = DateDiff(DateInterval.Second, Date.Now, mProximoHorario) * 1000
             Else
-                tmrMySQl.Interval = 3000
+                tmrMySql.Interval = 3000
             End If
 
         Catch ex As Exception
@@ -476,8 +476,8 @@ Partial Public Class TCPin
             ' The timer is one-shot, and this Finally block re-arms it with the interval computed
             ' above. Each run therefore starts only after the previous one ends, and it is
             ' rescheduled even after an exception.
-            tmrMySQl.AutoReset = False
-            tmrMySQl.Enabled = True
+            tmrMySql.AutoReset = False
+            tmrMySql.Enabled = True
 
         End Try
 

@@ -311,12 +311,12 @@ Partial Public Class TCPin
                         ' Only the first MySQL row creates the timer and is recorded in
                         ' intInstanciaMySql. Later MySQL rows change nothing here. The first run
                         ' is after 6 s, one-shot.
-                        If tmrMySQl Is Nothing Then
-                            tmrMySQl = New System.Timers.Timer(6000)
+                        If tmrMySql Is Nothing Then
+                            tmrMySql = New System.Timers.Timer(6000)
                             intInstanciaMySql = ic
-                            tmrMySQl.AutoReset = False
-                            tmrMySQl.Interval = 6000
-                            If Not tmrMySQl.Enabled Then tmrMySQl.Enabled = True
+                            tmrMySql.AutoReset = False
+                            tmrMySql.Interval = 6000
+                            If Not tmrMySql.Enabled Then tmrMySql.Enabled = True
                         End If
                     ElseIf (DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MICROSOFT SQL 2005/2008" Or DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "MICROSOFT SQL PROCEDURE") Then
                         ' This is set for every Microsoft SQL row, so it ends up holding the
@@ -328,7 +328,7 @@ Partial Public Class TCPin
                             If Not tmrMsSql.Enabled Then tmrMsSql.Enabled = True
                             ' The handler is attached here because this timer object is created at
                             ' runtime.
-                            AddHandler tmrMsSql.Elapsed, AddressOf tmrMsSQl_Elapsed
+                            AddHandler tmrMsSql.Elapsed, AddressOf tmrMsSql_Elapsed
                         End If
                     ElseIf (DsTCPIn.Tables("Conf").Rows(ic).Item("TipoColeta").ToString.ToUpper = "GET-HTTP") Then
                         tmrHTTP.AutoReset = False

@@ -56,8 +56,8 @@ Partial Public Class TCPin
     ''' These timers and tmrWSDL are declared without New, so they stay Nothing until assigned. Any
     ''' Handles clauses on them attach only once a timer is assigned.
     ''' </summary>
-    Private WithEvents tmrMySQl, tmrMsSql As System.Timers.Timer
-    Private WithEvents tmrMySQl2 As New System.Timers.Timer
+    Private WithEvents tmrMySql, tmrMsSql As System.Timers.Timer
+    Private WithEvents tmrMySql2 As New System.Timers.Timer
     Private WithEvents tmrHTTP As New System.Timers.Timer
     Private WithEvents tmrWSDL As System.Timers.Timer
     Dim Finalizar As Boolean = False

@@ -98,7 +98,7 @@ Public Class MsSqlTests
             Next
         End If
         CType(S.Campo("tmrMsSql"), Timers.Timer).Enabled = False
-        S.Disparar("tmrMsSQl_Elapsed")
+        S.Disparar("tmrMsSql_Elapsed")
         CType(S.Campo("tmrMsSql"), Timers.Timer).Enabled = False
     End Sub
 

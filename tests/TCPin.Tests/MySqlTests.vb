@@ -3,7 +3,7 @@ Imports MySql.Data.MySqlClient
 Imports Xunit
 
 ''' <summary>
-''' The MYSQL and "MySQL Procedure" rows, run by tmrMySQl against the MariaDB of
+''' The MYSQL and "MySQL Procedure" rows, run by tmrMySql against the MariaDB of
 ''' tests/servers/10-mariadb.sh. Each test makes its own table or procedure.
 ''' </summary>
 Public Class MySqlTests
@@ -105,7 +105,7 @@ Public Class MySqlTests
                                {"ID=2", "TipoColeta=MySQL Procedure", "Intervalo=" & Intervalo2, "UltimaExecucao=" & Date.Now.AddMinutes(-Minutos2).ToString("yyyy-MM-dd HH:mm:ss")})
             S.Iniciar()
             Passar(S)
-            Assert.InRange(CType(S.Campo("tmrMySQl"), Timers.Timer).Interval, Segundos * 1000 - 2000, Segundos * 1000 + 1000)
+            Assert.InRange(CType(S.Campo("tmrMySql"), Timers.Timer).Interval, Segundos * 1000 - 2000, Segundos * 1000 + 1000)
             Assert.Empty(Directory.GetFiles(Path.Combine(S.Pasta, "saida")))
         End Using
     End Sub
@@ -119,7 +119,7 @@ Public Class MySqlTests
             Inserir(T, 2, "beta")
             Passar(S)
             Assert.Equal("1;alfa;" & vbCrLf, File.ReadAllText(Path.Combine(S.Pasta, "saida", "TAB.tmp")))
-            Assert.InRange(CType(S.Campo("tmrMySQl"), Timers.Timer).Interval, (Date.Today.AddDays(1) - Date.Now).TotalMilliseconds - 2000, (Date.Today.AddDays(1) - Date.Now).TotalMilliseconds + 1000)
+            Assert.InRange(CType(S.Campo("tmrMySql"), Timers.Timer).Interval, (Date.Today.AddDays(1) - Date.Now).TotalMilliseconds - 2000, (Date.Today.AddDays(1) - Date.Now).TotalMilliseconds + 1000)
         End Using
     End Sub
 
@@ -154,11 +154,11 @@ Public Class MySqlTests
         End Using
     End Sub
 
-    ''' <summary>One pass of tmrMySQl, with the timer itself kept from firing.</summary>
+    ''' <summary>One pass of tmrMySql, with the timer itself kept from firing.</summary>
     Private Shared Sub Passar(ByVal S As Servico)
-        CType(S.Campo("tmrMySQl"), Timers.Timer).Enabled = False
-        S.Disparar("tmrMySQl_Elapsed")
-        CType(S.Campo("tmrMySQl"), Timers.Timer).Enabled = False
+        CType(S.Campo("tmrMySql"), Timers.Timer).Enabled = False
+        S.Disparar("tmrMySql_Elapsed")
+        CType(S.Campo("tmrMySql"), Timers.Timer).Enabled = False
     End Sub
 
     ''' <summary>Makes a row due again.</summary>
