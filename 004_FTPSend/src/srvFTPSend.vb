@@ -496,13 +496,13 @@ Public Class srvFTPSend
                                         stFtp.ChangeDirectory(r("PastaRemota"))
 
                                         If Not r("Destino").ToString.Trim.EndsWith("\") Then r("Destino") = r("Destino").ToString.Trim + "\"
-                                        Dim Destino As String = r("Destino") & "Tmp_download\"
+                                        Dim CaminhoProvisorio As String = r("Destino") & "Tmp_download\"
 
-                                        If Not Directory.Exists(Destino) Then
-                                            Directory.CreateDirectory(Destino)
+                                        If Not Directory.Exists(CaminhoProvisorio) Then
+                                            Directory.CreateDirectory(CaminhoProvisorio)
                                         End If
 
-                                        For Each Arquivo As String In System.IO.Directory.GetFiles(Destino)
+                                        For Each Arquivo As String In System.IO.Directory.GetFiles(CaminhoProvisorio)
                                             System.IO.File.Delete(Arquivo)
                                         Next
 
@@ -562,7 +562,7 @@ Public Class srvFTPSend
                                                                         If Not stFtp.IsConnected Then stFtp.Reopen()
 
                                                                         'Start Download and Copy the file to local Folder
-                                                                        stFtp.GetFile(item.FullPath, (Destino & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
+                                                                        stFtp.GetFile(item.FullPath, (CaminhoProvisorio & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
 
                                                                         If blnFullLog Then CriarEventoDeLog(New Exception("Baixado Arquivo " & item.Name & " - " & r("DescricaoColeta") & " - " & r("TipoColeta") & " última Leitura: " & r("UltimaExecucao").ToString))
 
@@ -578,9 +578,9 @@ Public Class srvFTPSend
                                                                         End If
 
                                                                         If stFtp.FileTransferType = Starksoft.Net.Ftp.TransferType.Binary Then
-                                                                            If item.Size = New IO.FileInfo(Destino & item.Name).Length Then
+                                                                            If item.Size = New IO.FileInfo(CaminhoProvisorio & item.Name).Length Then
                                                                                 If System.IO.File.Exists(sub_destino & item.Name) Then System.IO.File.Delete(sub_destino & item.Name)
-                                                                                System.IO.File.Move(Destino & item.Name, sub_destino & item.Name)
+                                                                                System.IO.File.Move(CaminhoProvisorio & item.Name, sub_destino & item.Name)
 
                                                                                 Dim rw As DataRow = Me.dsSync.Tables(0).NewRow
                                                                                 rw("NomeArquivo") = item.Name
@@ -591,13 +591,13 @@ Public Class srvFTPSend
 
 
                                                                             Else
-                                                                                System.IO.File.Delete(Destino & item.Name)
+                                                                                System.IO.File.Delete(CaminhoProvisorio & item.Name)
                                                                             End If
 
                                                                         Else
 
                                                                             If System.IO.File.Exists(sub_destino & item.Name) Then System.IO.File.Delete(sub_destino & item.Name)
-                                                                            System.IO.File.Move(Destino & item.Name, sub_destino & item.Name)
+                                                                            System.IO.File.Move(CaminhoProvisorio & item.Name, sub_destino & item.Name)
 
                                                                             Dim rw As DataRow = Me.dsSync.Tables(0).NewRow
                                                                             rw("NomeArquivo") = item.Name
@@ -658,11 +658,11 @@ Public Class srvFTPSend
                                                                         Dim ArquivoLocal As System.IO.FileInfo = New System.IO.FileInfo(r("Destino") & item.Name)
 
                                                                         If Not System.IO.File.Exists(r("Destino") & item.Name) Then
-                                                                            stFtp.GetFile(item.FullPath, (Destino & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
+                                                                            stFtp.GetFile(item.FullPath, (CaminhoProvisorio & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
                                                                         ElseIf System.IO.File.Exists(r("Destino") & item.Name) And item.Size > ArquivoLocal.Length Then
-                                                                            stFtp.GetFile(item.FullPath, (Destino & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
+                                                                            stFtp.GetFile(item.FullPath, (CaminhoProvisorio & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
                                                                         Else
-                                                                            stFtp.GetFile(item.FullPath, (Destino & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
+                                                                            stFtp.GetFile(item.FullPath, (CaminhoProvisorio & item.Name), Starksoft.Net.Ftp.FileAction.CreateNew)
 
                                                                         End If
 
@@ -671,9 +671,9 @@ Public Class srvFTPSend
 
                                                                         If stFtp.FileTransferType = Starksoft.Net.Ftp.TransferType.Binary Then
 
-                                                                            If item.Size = New IO.FileInfo(Destino & item.Name).Length Then
+                                                                            If item.Size = New IO.FileInfo(CaminhoProvisorio & item.Name).Length Then
                                                                                 If System.IO.File.Exists(r("Destino") & item.Name) Then System.IO.File.Delete(r("Destino") & item.Name)
-                                                                                System.IO.File.Move(Destino & item.Name, r("Destino") & item.Name)
+                                                                                System.IO.File.Move(CaminhoProvisorio & item.Name, r("Destino") & item.Name)
 
                                                                                 Dim rw As DataRow = Me.dsSync.Tables(0).NewRow
                                                                                 rw("NomeArquivo") = item.Name
@@ -682,11 +682,11 @@ Public Class srvFTPSend
 
                                                                                 Me.dsSync.Tables(0).Rows.Add(rw)
                                                                             Else
-                                                                                System.IO.File.Delete(Destino & item.Name)
+                                                                                System.IO.File.Delete(CaminhoProvisorio & item.Name)
                                                                             End If
                                                                         Else
                                                                             If System.IO.File.Exists(r("Destino") & item.Name) Then System.IO.File.Delete(r("Destino") & item.Name)
-                                                                            System.IO.File.Move(Destino & item.Name, r("Destino") & item.Name)
+                                                                            System.IO.File.Move(CaminhoProvisorio & item.Name, r("Destino") & item.Name)
 
                                                                             Dim rw As DataRow = Me.dsSync.Tables(0).NewRow
                                                                             rw("NomeArquivo") = item.Name
@@ -770,13 +770,13 @@ Public Class srvFTPSend
                                         End With
 
 
-                                        Dim Destino As String = r("Destino") & "Tmp_download\"
+                                        Dim CaminhoProvisorio As String = r("Destino") & "Tmp_download\"
 
-                                        If Not Directory.Exists(Destino) Then
-                                            Directory.CreateDirectory(Destino)
+                                        If Not Directory.Exists(CaminhoProvisorio) Then
+                                            Directory.CreateDirectory(CaminhoProvisorio)
                                         End If
 
-                                        For Each Arquivo As String In System.IO.Directory.GetFiles(Destino)
+                                        For Each Arquivo As String In System.IO.Directory.GetFiles(CaminhoProvisorio)
                                             System.IO.File.Delete(Arquivo)
                                         Next
 
@@ -795,7 +795,7 @@ Public Class srvFTPSend
 
                                             Dim pastaDeLeitura As WinSCP.RemoteDirectoryInfo = session.ListDirectory(r("PastaRemota"))
 
-                                            BaixarArquivosWinSCP(r("Destino"), Destino, r("PastaRemota"), pastaDeLeitura, DataInicial, r, blnDeOntem, session)
+                                            BaixarArquivosWinSCP(r("Destino"), CaminhoProvisorio, r("PastaRemota"), pastaDeLeitura, DataInicial, r, blnDeOntem, session)
 
                                             session.Abort()
                                             session.Dispose()
@@ -850,10 +850,10 @@ Public Class srvFTPSend
 
                                         If Not r("Destino").ToString.EndsWith("\") Then r("Destino") = r("Destino").ToString & "\"
 
-                                        Dim Destino As String = r("Destino") & "Tmp_download\"
+                                        Dim CaminhoProvisorio As String = r("Destino") & "Tmp_download\"
 
-                                        If Not Directory.Exists(Destino) Then
-                                            Directory.CreateDirectory(Destino)
+                                        If Not Directory.Exists(CaminhoProvisorio) Then
+                                            Directory.CreateDirectory(CaminhoProvisorio)
                                         End If
 
                                         Dim DataInicial As Date
@@ -870,7 +870,7 @@ Public Class srvFTPSend
                                                     If item.Name.ToLower.StartsWith(Split(r("FiltroDeTipos"), "*")(0).ToLower) And item.Name.ToLower.EndsWith(Split(r("FiltroDeTipos"), "*")(1).ToLower) And Not item.Name.StartsWith("BAIXADO") Then
 
 
-                                                        If (System.IO.File.Exists(Destino & item.Name)) Then System.IO.File.Delete(Destino & item.Name)
+                                                        If (System.IO.File.Exists(CaminhoProvisorio & item.Name)) Then System.IO.File.Delete(CaminhoProvisorio & item.Name)
 
                                                         Dim strNomeOriginal As String = item.Name
                                                         Dim strNomeTemporarioBaixando As String = "BAIXANDO_" & Date.Now.ToString("yyyy-MM-dd") & "_" & item.Name
@@ -881,20 +881,20 @@ Public Class srvFTPSend
                                                         Dim caminhoRemotoTmp As String = item.FullPath.Replace(item.Name, strNomeTemporarioBaixando)
 
                                                         'Iniciar download
-                                                        stFtp.GetFile(caminhoRemotoTmp, Destino & strNomeTemporarioBaixando)
+                                                        stFtp.GetFile(caminhoRemotoTmp, CaminhoProvisorio & strNomeTemporarioBaixando)
 
                                                         If (blnFullLog) Then CriarEventoDeLog(New Exception("Baixado Arquivo " & item.Name & " - " & r("DescricaoColeta") & " - " & r("TipoColeta") & " última Leitura: " & r("UltimaExecucao").ToString))
 
-                                                        If item.Size = New IO.FileInfo(Destino & strNomeTemporarioBaixando).Length Then
+                                                        If item.Size = New IO.FileInfo(CaminhoProvisorio & strNomeTemporarioBaixando).Length Then
 
                                                             'Nomear como baixado
                                                             stFtp.Rename(strNomeTemporarioBaixando, strNomeTemporarioBaixado)
 
-                                                            System.IO.File.Move(Destino & strNomeTemporarioBaixando, r("Destino") & strNomeOriginal)
+                                                            System.IO.File.Move(CaminhoProvisorio & strNomeTemporarioBaixando, r("Destino") & strNomeOriginal)
 
                                                         Else
 
-                                                            System.IO.File.Delete(Destino & strNomeTemporarioBaixando)
+                                                            System.IO.File.Delete(CaminhoProvisorio & strNomeTemporarioBaixando)
                                                         End If
                                                     End If
 
@@ -957,10 +957,10 @@ Public Class srvFTPSend
 
                                         If Not r("Destino").ToString.EndsWith("\") Then r("Destino") = r("Destino").ToString & "\"
 
-                                        Dim Destino As String = r("Destino") & "Tmp_download\"
+                                        Dim CaminhoProvisorio As String = r("Destino") & "Tmp_download\"
 
-                                        If Not Directory.Exists(Destino) Then
-                                            Directory.CreateDirectory(Destino)
+                                        If Not Directory.Exists(CaminhoProvisorio) Then
+                                            Directory.CreateDirectory(CaminhoProvisorio)
                                         End If
 
                                         Dim DataInicial As Date
@@ -990,13 +990,13 @@ Public Class srvFTPSend
                                                         session.MoveFile(PastaRemota & "/" & fileInfo.Name, PastaRemota & "/" & strNomeTemporarioBaixado)
 
                                                         Dim transfer As WinSCP.TransferOperationResult
-                                                        transfer = session.GetFiles(PastaRemota & "/" & strNomeTemporarioBaixado, Destino & strNomeTemporarioBaixado, False, transferOptions)
+                                                        transfer = session.GetFiles(PastaRemota & "/" & strNomeTemporarioBaixado, CaminhoProvisorio & strNomeTemporarioBaixado, False, transferOptions)
                                                         transfer.Check()
 
                                                         Dim caminhoDestino As String = r("Destino").ToString
                                                         caminhoDestino = IIf(caminhoDestino.EndsWith("\"), caminhoDestino, caminhoDestino & "\") + strNomeTemporarioBaixado
 
-                                                        System.IO.File.Move(Destino & strNomeTemporarioBaixado, caminhoDestino)
+                                                        System.IO.File.Move(CaminhoProvisorio & strNomeTemporarioBaixado, caminhoDestino)
 
                                                     End If
 
