@@ -35,12 +35,12 @@ Partial Public Class TCPin
             ' The JSON text is the String that cdrSearch returns.
             Dim m_jsonresponse As JObject = JObject.Parse(response)
 
-            Dim ds1 As Data.DataSet
+            Dim dsResposta As Data.DataSet
             ' Each top-level JSON property holding an array of row objects becomes one table. Only
             ' the first table is used.
-            ds1 = JsonConvert.DeserializeObject(Of Data.DataSet)(m_jsonresponse.ToString())
+            dsResposta = JsonConvert.DeserializeObject(Of Data.DataSet)(m_jsonresponse.ToString())
 
-            Dim dt = ds1.Tables(0)
+            Dim dt = dsResposta.Tables(0)
 
             Dim sbResultado As New System.Text.StringBuilder
             Dim str_campos As String = ""
@@ -52,8 +52,8 @@ Partial Public Class TCPin
             Next
 
             ' With zero rows the result is just the header line.
-            Dim num_linhas As Integer = ds1.Tables(0).Rows.Count
-            num_campos = ds1.Tables(0).Columns.Count
+            Dim num_linhas As Integer = dsResposta.Tables(0).Rows.Count
+            num_campos = dsResposta.Tables(0).Columns.Count
 
             sbResultado.AppendLine(str_campos)
 
@@ -65,16 +65,16 @@ Partial Public Class TCPin
                     ' A value is treated as a date only if it parses in the current culture, has
                     ' at least 7 characters and contains "/", "-" or ":". This keeps short plain
                     ' numbers in their raw form.
-                    If (DateTime.TryParse(ds1.Tables(0).Rows(linha).Item(col).ToString, dtReturn) And ds1.Tables(0).Rows(linha).Item(col).ToString.Length >= 7) AndAlso (ds1.Tables(0).Rows(linha).Item(col).ToString.Contains("/") Or ds1.Tables(0).Rows(linha).Item(col).ToString.Contains("-") Or ds1.Tables(0).Rows(linha).Item(col).ToString.Contains(":")) Then
+                    If (DateTime.TryParse(dsResposta.Tables(0).Rows(linha).Item(col).ToString, dtReturn) And dsResposta.Tables(0).Rows(linha).Item(col).ToString.Length >= 7) AndAlso (dsResposta.Tables(0).Rows(linha).Item(col).ToString.Contains("/") Or dsResposta.Tables(0).Rows(linha).Item(col).ToString.Contains("-") Or dsResposta.Tables(0).Rows(linha).Item(col).ToString.Contains(":")) Then
                         ' A value dated more than ten years before now keeps only its time part as
                         ' "HH:mm:ss". Every other date is written as "dd/MM/yyyy HH:mm:ss".
-                        If (CDate(ds1.Tables(0).Rows(linha).Item(col).ToString) < Date.Now.AddYears(-10)) Then
-                            tmplinha = tmplinha & CDate(ds1.Tables(0).Rows(linha).Item(col).ToString).ToString("HH:mm:ss") & ";"
+                        If (CDate(dsResposta.Tables(0).Rows(linha).Item(col).ToString) < Date.Now.AddYears(-10)) Then
+                            tmplinha = tmplinha & CDate(dsResposta.Tables(0).Rows(linha).Item(col).ToString).ToString("HH:mm:ss") & ";"
                         Else
-                            tmplinha = tmplinha & CDate(ds1.Tables(0).Rows(linha).Item(col).ToString).ToString("dd/MM/yyyy HH:mm:ss") & ";"
+                            tmplinha = tmplinha & CDate(dsResposta.Tables(0).Rows(linha).Item(col).ToString).ToString("dd/MM/yyyy HH:mm:ss") & ";"
                         End If
                     Else
-                        tmplinha = tmplinha & ds1.Tables(0).Rows(linha).Item(col).ToString & ";"
+                        tmplinha = tmplinha & dsResposta.Tables(0).Rows(linha).Item(col).ToString & ";"
                     End If
 
                 Next
