@@ -486,7 +486,7 @@ Partial Public Class TCPin
             Else
                 writer = File.CreateText("\LANSARA_TCPin_Log.txt")
             End If
-            writer.Write(DateTime.Now.ToString("yyyy-MM-dd H:mm:ss") & ": " & ex.Message & Chr(13) & Chr(10))
+            writer.Write(DateTime.Now.ToString("yyyy-MM-dd H:mm:ss") & ": " & ex.Message & vbCrLf)
             writer.Close()
 
         Catch ErrLog As Exception

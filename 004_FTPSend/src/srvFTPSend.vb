@@ -1415,7 +1415,7 @@ Public Class srvFTPSend
             Else
                 writer = File.CreateText("\LANSARA_FTPSend_Log.txt")
             End If
-            writer.Write(DateTime.Now.ToString("yyyy-MM-dd H:mm:ss") & ": " & ex.Message & Chr(13) & Chr(10))
+            writer.Write(DateTime.Now.ToString("yyyy-MM-dd H:mm:ss") & ": " & ex.Message & vbCrLf)
             writer.Close()
 
         Catch ErrLog As Exception
